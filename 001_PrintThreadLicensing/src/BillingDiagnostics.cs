@@ -140,6 +140,5 @@ public static partial class BillingDiagnostics
     /// Accepts one to four dot-separated numeric parts of up to six digits, with an optional
     /// "-rc.N" suffix, e.g. "2025.1.3-rc.2"; anything else is reported as "unavailable".
     /// </summary>
-    [GeneratedRegex(@"\A[0-9]{1,6}(?:\.[0-9]{1,6}){0,3}(?:-rc\.[0-9]{1,6})?\z")]
-    private static partial Regex VersionPattern();
+    private static Regex VersionPattern() => new(@"\A[0-9]{1,6}(?:\.[0-9]{1,6}){0,3}(?:-rc\.[0-9]{1,6})?\z");
 }
