@@ -6,9 +6,6 @@ Partial Public Module ThreadEngine
 
     Partial Private Class LaButton : Inherits Button
 
-        Private hover As Boolean
-        Private pressed As Boolean
-
         Protected Overrides Sub OnPaint(e As PaintEventArgs)
 
             Dim g = e.Graphics

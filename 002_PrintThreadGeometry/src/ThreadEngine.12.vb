@@ -10,6 +10,10 @@ Partial Public Module ThreadEngine
         Public SourcePath As String
         Public Progress As Integer
         Public ResultCode As Integer
+        Public Threads As List(Of ThreadSpec)
+        Public Flag As Boolean
+        Public cr As List(Of ThreadSpec)
+        Public ct As List(Of CylinderRun)
 
         ''' <summary>
         ''' This is a shallow copy: ReportLines, ReportBuilder and Threads are shared with other,
@@ -38,6 +42,9 @@ Partial Public Module ThreadEngine
     Partial Friend NotInheritable Class DialogContext2
         Public Owner As Form
         Public RunState As ConversionView
+        Public PrimaryMenu As ContextMenuStrip
+        Public SecondaryMenu As ContextMenuStrip
+        Public Tips As ToolTip
 
         Friend Sub ShowReport(sender As Object, e As EventArgs)
             ' This report joins ReportLines with CRLF, while ShowDetailsReport passes the text box
@@ -84,6 +91,21 @@ Partial Public Module ThreadEngine
         Public ToolbarPanel As Panel
         Public SelectAction As System.Action(Of Integer)
         Public DialogHandlers As DialogContext2
+        Public MenuButton As Button
+        Public Grid As DataGridView
+        Public ClearanceInput As NumericUpDown
+        Private MoreSettingsButton As LaButton
+        Public SettingsButton As Button
+        Public SelectFaceButton As Button
+        Public MappingButton As Button
+        Public ExtraButton1, ExtraButton2, ExtraButton3, ExtraButton4 As Button
+        Public ExtraButton5, ExtraButton6, ExtraButton7, ExtraButton8 As Button
+        Public db As DataGridView
+        Public de As NumericUpDown
+        Public dg As Control
+        Public dr, dx, dy, ed, ee As Button
+        Public du, dv, dz As CheckBox
+        Private ei As LaNotice
 
         Public Sub New(other As DialogControls)
             If other IsNot Nothing Then

@@ -369,6 +369,8 @@ Partial Module ThreadEngine
 
 
     Partial Friend NotInheritable Class BoreFitFilter
+        Public gf As ThreadSpec
+
         Private Function FitsBore(run As CylinderRun) As Boolean
             Return DiameterFits(gf, run.Radius, False)
         End Function

@@ -22,6 +22,7 @@ Partial Public Module ThreadEngine
         Friend OnLayoutChanged As Action
         Friend ShowErrorFirst As Boolean
         Friend Handlers As DialogClosure
+        Friend gs, gt, gx, gy As Button
 
         Public Sub New(Optional ByVal other As DetailsView = Nothing)
             If other IsNot Nothing Then
@@ -92,6 +93,8 @@ Partial Public Module ThreadEngine
         Friend ContentPanel As Panel
         Friend Context As DialogContext
         Friend ValidationHandler As EventHandler
+        Friend hl As Button
+        Private hn As LaNotice
 
         Public Sub New(Optional ByVal other As DialogLayout = Nothing)
             If other IsNot Nothing Then
@@ -191,6 +194,7 @@ Partial Public Module ThreadEngine
 
     Partial Friend Class FaceInfo
         Friend FaceLength As Double
+        Friend hz As ThreadSpec
 
         Public Sub New(Optional ByVal other As FaceInfo = Nothing)
             If other IsNot Nothing Then
@@ -216,6 +220,8 @@ Partial Public Module ThreadEngine
     End Class
 
     Partial Friend Class JobCapture
+        Friend ie As ThreadJob
+
         Public Sub New(Optional ByVal other As JobCapture = Nothing)
             If other IsNot Nothing Then
                 ie = other.ie

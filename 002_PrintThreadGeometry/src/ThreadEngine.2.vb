@@ -57,7 +57,7 @@ Partial Public Module ThreadEngine
                 End Try
                 Dim runs = CylinderRuns(f.ThreadedFace, log, s.Name)
                 ' This is set before any later step can fail, because CaptureFailure reads it.
-                s.HasLinkedCylinder = runs.Exists(Function(r) FeatureSeesJob(s, r.Job))
+                s.HasLinkedCylinder = runs.Exists(Function(r) DiameterFits(s, r.Radius, False))
                 ' Start edges are used only when no base points were read, the axis is known, and
                 ' either the offset is known or the thread runs full depth.
                 If s.BasePoints.Count = 0 AndAlso s.NativeAxis IsNot Nothing _
@@ -135,7 +135,7 @@ Partial Public Module ThreadEngine
         ' the exception message is kept as the error text.
         If Not s.Supported OrElse s.DiameterMM <= 0.0 OrElse s.PitchMM <= 0.0 Then Return
         s.NoCurrentCylinder = Not s.HasLinkedCylinder _
-            AndAlso Not bodyRuns.Exists(Function(r) FeatureSeesJob(s, r.Job))
+            AndAlso Not bodyRuns.Exists(Function(r) DiameterFits(s, r.Radius, False))
         If s.NoCurrentCylinder Then
             s.ErrorText =
                 $"{s.Name} ({s.Designation}): Kein passender zylindrischer Bereich am aktuellen Körper erfasst. Zum Auslassen Häkchen entfernen oder 'Vollständig erkannte auswählen' klicken."

@@ -38,7 +38,7 @@ Partial Public Module ThreadEngine
             AddHandler form.Shown, Sub(s, ev)
                                      ' Positioning waits until the form is shown, when its final
                                      ' size and handle exist.
-                                     LaPlacementWindow.Move(form, owner, True)
+                                     LaTheme.FitToScreen(form)
                                    End Sub
 
             Dim ToolbarPanel As New Panel With {.Dock = DockStyle.Fill, .AutoScroll = True}
@@ -207,11 +207,7 @@ Partial Public Module ThreadEngine
               grid.Rows(ix).Cells("c5").ToolTipText = String.Join("; ", values.ToArray) & " mm"
             Next rowSpec
             AddHandler grid.CellPainting, Sub(sender, e)
-                                            ' Only the DetailAktion column gets the fixed
-                                            ' "Details" caption. Every other column passes
-                                            ' Nothing.
-                                            Dim text As String = If(grid.Columns(e.ColumnIndex).Name = "DetailAktion", "Details", Nothing)
-                                            If Not LaThreadGrid.PaintBody(grid, e, grid.IsCurrentCellInEditMode OrElse grid.CurrentCellAddress <> New Point(e.ColumnIndex, e.RowIndex), text, False, False) Then e.Handled = True
+                                            PaintThreadCell(grid, specs, e)
                                           End Sub
             AddHandler grid.ColumnWidthChanged, Sub()
                                                   ' Cells are custom-painted, so a width change
@@ -351,7 +347,7 @@ Partial Public Module ThreadEngine
             AddHandler showOptions.Click, Sub()
                                             MoreSettingsPanel.Visible = Not MoreSettingsPanel.Visible
                                             showOptions.Text = If(MoreSettingsPanel.Visible, "Fewer settings", "More settings")
-                                            showOptions.Icon = If(MoreSettingsPanel.Visible, "chevron-up", "sliders")
+                                            showOptions.Glyph = If(MoreSettingsPanel.Visible, "chevron-up", "sliders")
                                             ' AutoSize containers do not resize by themselves
                                             ' when a child is shown or hidden, so the layout is
                                             ' forced here.
@@ -450,11 +446,10 @@ Partial Public Module ThreadEngine
                                            SecondaryMenu.Show(helpThread, New Point(0, helpThread.Height + 4))
                                          End Sub
             AddHandler menuDetails.Click, Sub()
-                                            Dim shownDialog As New LaInfoDialog("Processing report", ReportTextBox.Text, LaTheme.FilePreview(DescriptionLabel.Text, ReportTextBox.Text, AddressOf PreviewSummary))
-                                            shownDialog.ShowDialog(owner)
+                                            ResultDialog("Check details", "", ReportTextBox.Text, log, owner)
                                           End Sub
 
-            AddHandler menuPreferences.Click, AddressOf LaThreadCatalog.ShowLicenseDialog
+            AddHandler menuPreferences.Click, Sub() OpenLicenseSettings(app.MainFrameHWND)
 
             Dim PendingRows As New List(Of Integer)
             Dim ActiveIndex As Integer = -1
@@ -480,7 +475,7 @@ Partial Public Module ThreadEngine
                                             ' to row 0.
                                             If specs.Count > 0 AndAlso (Progress < 0 OrElse Progress >= specs.Count) Then Progress = 0
                                             mapButton.Text = "Map face …"
-                                            mapButton.Icon = "arrow"
+                                            mapButton.Glyph = "arrow"
                                             mapButton.Dark = True
                                             mapButton.Enabled = specs.Count > 0
                                             preview.Text = "Create print copy"
@@ -623,14 +618,14 @@ Partial Public Module ThreadEngine
                                           form.Close()
                                         End Sub
             AddHandler addThread.Click, Sub()
-                                          ResultCode = 4
+                                          ResultCode = 3
                                           form.DialogResult = DialogResult.OK
                                           form.Close()
                                         End Sub
             AddHandler printDialog.Click, Sub()
                                             If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.Index < 0 OrElse grid.CurrentRow.Index >= specs.Count Then Return
                                             Progress = grid.CurrentRow.Index
-                                            ResultCode = 5
+                                            ResultCode = 4
                                             form.DialogResult = DialogResult.OK
                                             form.Close()
                                           End Sub
@@ -701,7 +696,7 @@ Partial Public Module ThreadEngine
             selected = Progress
             ' Cancel, Escape and the close box all give DialogResult.Cancel and return 0,
             ' whatever ResultCode was set. Otherwise the code is 1 create print copy, 2 map
-            ' face, 4 add thread or 5 3D print.
+            ' face, 3 add thread or 4 3D print.
             If result = DialogResult.Cancel Then Return 0
             Return ResultCode
           End Using

@@ -272,7 +272,7 @@ Partial Public Module ThreadEngine
                                              bounds.Width = Math.Max(0, bounds.Width - 1)
                                              bounds.Height = Math.Max(0, bounds.Height - 1)
                                              If bounds.Width > 0 AndAlso bounds.Height > 0 Then
-                                                 Using pen As New Drawing.Pen(LaTheme.FieldBorder)
+                                                 Using pen As New Drawing.Pen(LaTheme.Line)
                                                      e.Graphics.DrawRectangle(pen, bounds)
                                                  End Using
                                              End If
@@ -413,15 +413,15 @@ Partial Public Module ThreadEngine
                     commit.Enabled = IsValid()
                     If Not ready Then
                         FaceLabel.Text = "Enter the nominal diameter and pitch; a pitch is greater than zero and is measured in mm."
-                        FaceLabel.ForeColor = LaTheme.Critical
+                        FaceLabel.ForeColor = LaTheme.Red
                     Else
                         FaceLabel.Text = "Available thread length: " & availableMM.ToString("0.###", Culture) &
                                          " mm · At least one pitch is required. Tolerance: 0.0003 mm"
-                        FaceLabel.ForeColor = LaTheme.Warning
+                        FaceLabel.ForeColor = LaTheme.Amber
                     End If
                     notice.Visible = False
                 End Sub
-            For Each input In inputs
+            For Each input As Windows.Forms.NumericUpDown In inputs
                 AddHandler input.ValueChanged, Sub() ChangedCallback()
             Next
             AddHandler fullLength.Click, Sub()

@@ -86,6 +86,18 @@ Partial Public Module ThreadEngine
             AndAlso Math.Abs(a.Axis.DotProduct(b.Axis)) > 0.999999R _
             AndAlso a.Base.VectorTo(b.Base).CrossProduct(a.Axis).Length < 0.00001R
     End Function
+    ''' <summary>
+    ''' Distance in cm between the axis lines of two parallel runs, whatever their radii. Axes that
+    ''' are not parallel never share a line and give PositiveInfinity.
+    ''' </summary>
+    Private Function AxesParallelOffset(ByVal a As CylinderRun, ByVal b As CylinderRun) As Double
+        If Math.Abs(a.Axis.DotProduct(b.Axis)) <= 0.999999R Then Return Double.PositiveInfinity
+        Return a.Base.VectorTo(b.Base).CrossProduct(a.Axis).Length
+    End Function
+    ''' <summary>
+    ''' The axis-line tolerance SameCylinder uses.
+    ''' </summary>
+    Private Const CylinderAxisToleranceCm As Double = 0.00001R
     Private Function PointAlong(ByVal origin As Point, ByVal axis As Vector, ByVal distance As Double) As Point
         Dim p = origin.Copy()
         Dim move_ = axis.Copy()
@@ -393,7 +405,7 @@ Partial Public Module ThreadEngine
 
             Dim job = matching(0)
             If s.Jobs.Exists(
-                AddressOf job.SamePhysicalThreadLocation) Then
+                Function(oldJob) SameCapturedJob(oldJob, job)) Then
                 log.AppendLine(
                     "DOPPELSTART " & s.Name & " | Start #" &
                     (start + 1).ToString() &

@@ -164,7 +164,7 @@ Painted:
         End Try
     End Sub
 
-    Private Class CylinderRun
+    Friend Class CylinderRun
         Public [Base] As Inventor.Point
         Public Axis As Inventor.Vector
         Public Radius As Double
@@ -173,7 +173,7 @@ Painted:
         Public FaceCount As Integer
     End Class
 
-    Private Class ThreadJob
+    Friend Class ThreadJob
         Public Name As String
         Public Designation As String
         Public DiameterMM As Double
@@ -195,7 +195,7 @@ Painted:
         Public NeedsCoreFill As Boolean = False
     End Class
 
-    Private Class ThreadSpec
+    Friend Class ThreadSpec
         Public Name As String
         Public SourceFeatureName As String = ""
         Public RecoverLostHole As Boolean = False

@@ -79,9 +79,7 @@ public static partial class DiagnosticMailService
         mailType.InvokeMember("Display", BindingFlags.InvokeMethod, null, mail, [false]);
     }
 
-    [GeneratedRegex(@"(?i)\b(?:license|licence|token|password|secret|private\s+key|activation\s+key)\b")]
-    private static partial Regex SensitiveLine();
+    private static Regex SensitiveLine() => new(@"(?i)\b(?:license|licence|token|password|secret|private\s+key|activation\s+key)\b");
 
-    [GeneratedRegex(@"(?i)(?:[A-Z]:\\|\\\\)[^\r\n]*")]
-    private static partial Regex RootedDrivePath();
+    private static Regex RootedDrivePath() => new(@"(?i)(?:[A-Z]:\\|\\\\)[^\r\n]*");
 }

@@ -11,5 +11,5 @@ public static class LicenseManagementService
         form.ShowDialog(new Owner(new IntPtr(ownerHandle)));
     }
 
-    private sealed class Owner(IntPtr handle) : IWin32Window { public IntPtr Handle => handle; }
+    internal sealed class Owner(IntPtr handle) : IWin32Window { public IntPtr Handle => handle; }
 }

@@ -139,10 +139,10 @@ public sealed class PrintThreadForm : Form
             SetControls(true);
         checkout.Click += async (_, _) => await RunAsync(async ct => OpenBrowser(await licensing.StartCheckoutAsync(
             plan.SelectedIndex == 0 ? SubscriptionPlan.Monthly : SubscriptionPlan.Yearly, ct), ct));
-        activate.Click += async (_, _) => await RunAsync(licensing.ActivateAfterCheckoutAsync);
+        activate.Click += async (_, _) => await RunAsync(licensing.ActivateAsync);
         // Passing true marks this as an access check, which is what can make purchase choices
         // visible.
-        check.Click += async (_, _) => await RunAsync(ct => licensing.CheckAsync(false, ct), true);
+        check.Click += async (_, _) => await RunAsync(licensing.ValidateAsync, true);
         deactivate.Click += async (_, _) => await RunAsync(licensing.DeactivateAsync);
     }
 

@@ -1,0 +1,3 @@
+namespace PrintThread.AddIn;
+
+public sealed record DiagnosticDraft(string Recipient, string Subject, string Body, string AttachmentPath);
