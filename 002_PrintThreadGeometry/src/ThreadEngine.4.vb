@@ -653,13 +653,10 @@ Partial Public Module ThreadEngine
                                          ' so an empty report is not copied.
                                          If Not String.IsNullOrEmpty(ReportTextBox.Text) Then Clipboard.SetText(ReportTextBox.Text)
                                        End Sub
-            AddHandler menuReport.Click, Sub()
-                                           ' The diagnosis always contains line breaks, so it is
-                                           ' never empty. It adds the processing log to the
-                                           ' status text and the report.
-                                           Dim report As String = DescriptionLabel.Text & vbCrLf & ReportTextBox.Text & vbCrLf & log.ToString
-                                           Clipboard.SetText(report)
-                                         End Sub
+            ' Send diagnosis hands the dialog's options to the support draft (DiagnosticMailService).
+            Dim diagnosis As New DialogControls(Nothing) With {.DialogHandlers = New DialogContext2 With {.Owner = form, .RunState = New ConversionView(Nothing) With {.InventorApp = app, .cr = specs}},
+                                                          .ee = preview, .dz = extendToFaceMold, .dv = extendOnPrint, .du = extendShortRuns, .de = clearanceInput}
+            AddHandler menuReport.Click, AddressOf diagnosis.CreateSupportDraft
             main.Controls.Add(header, 0, 0)
             main.Controls.Add(notice, 0, 1)
             main.Controls.Add(selectionBar, 0, 2)
