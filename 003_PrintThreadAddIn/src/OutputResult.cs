@@ -11,7 +11,7 @@ public sealed record OutputResult(string IptPath, string StlPath, int ThreadCoun
     /// <summary>
     /// Prefers the STL folder; with neither file present it yields "".
     /// </summary>
-    public string OutputFolder => Path.GetDirectoryName(StlCreated ? StlPath : IptCreated ? IptPath : "") ?? "";
+    public string OutputFolder => StlCreated || IptCreated ? Path.GetDirectoryName(StlCreated ? StlPath : IptPath) ?? "" : "";
     public static OutputResult FromPaths(string iptPath, string stlPath, int threadCount)
         => new(iptPath ?? "", stlPath ?? "", threadCount, !string.IsNullOrWhiteSpace(iptPath) && File.Exists(iptPath), !string.IsNullOrWhiteSpace(stlPath) && File.Exists(stlPath));
 }

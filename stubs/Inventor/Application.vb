@@ -103,7 +103,7 @@ Public Class Application
 End Class
 
 Public Class SoftwareVersion
-    Public ReadOnly Property Major As Integer = 30
+    Public Property Major As Integer = 30
     Public ReadOnly Property DisplayVersion As String = "2026"
 End Class
 

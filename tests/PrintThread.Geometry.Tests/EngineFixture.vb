@@ -1,0 +1,111 @@
+''' <summary>
+''' What a run of ThreadEngine needs around it: the user's data folders moved to a temp folder,
+''' the licence service stand-in on the port that the shipped licensing.json names, accounts signed
+''' in through it, and the modal dialogs answered as a user would.
+''' </summary>
+Public NotInheritable Class EngineFixture
+    Implements IDisposable
+
+    Public ReadOnly Root As String
+    Private ReadOnly mail As New StringWriter()
+    Private ReadOnly server As EntitlementServer
+
+    Public Sub New()
+        ' Another test run may hold the port for a while.
+        Dim giveUp = Date.Now.AddMinutes(2)
+        Do
+            Try
+                server = New EntitlementServer(5080, mail)
+                Exit Do
+            Catch ex As Exception When Date.Now < giveUp
+                Threading.Thread.Sleep(500)
+            End Try
+        Loop
+        Root = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
+        ' Under Mono, LocalApplicationData (settings, device credential) and ApplicationData
+        ' (ProtectedData's keys) follow these variables at each call.
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Root, "data"))
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Root, "config"))
+    End Sub
+
+    ''' <summary>
+    ''' The stand-in Inventor as the host starts it: the part (if any) open and active, MainFrameHWND
+    ''' a window of this thread (Windows Forms under Mono needs an owner it knows).
+    ''' </summary>
+    Public Shared Function StartInventor(Optional part As String = Nothing) As Inventor.Application
+        Dim app As New Inventor.Application() With {.MainFrameHWND = CInt(New Form().Handle)}
+        If part IsNot Nothing Then app.Documents.Open(part)
+        Return app
+    End Function
+
+    ''' <summary>
+    ''' Creates a print copy as the add-in's button does, for a newly signed-in account (marked paid
+    ''' or not) into a new output root, answering its dialogs; Shown holds what they showed, then the
+    ''' message of an exception (which the add-in shows in a message box).
+    ''' </summary>
+    Public Function CreatePrintCopy(app As Inventor.Application, paid As Boolean, ParamArray answers As String()) As (Shown As String, Root As String)
+        SignIn(paid)
+        Dim outputRoot = Directory.CreateDirectory(Path.Combine(Root, Path.GetRandomFileName())).FullName
+        UserSettingsService.SetOutputRoot(outputRoot)
+        Dim failure = ""
+        Dim shown = Answer(Sub() failure = If(Record.Exception(Sub() ThreadEngine.Execute(app))?.Message, ""), answers)
+        Return (shown & failure, outputRoot)
+    End Function
+
+    ''' <summary>Signs a new account in for real; only a paid one is then marked paid on the stand-in.</summary>
+    Private Sub SignIn(paid As Boolean)
+        Dim email = Guid.NewGuid().ToString("N") & "@example.test"
+        Using service = DirectCast(AddInServer.CreateLicensing(True), HostedEntitlementService)
+            Assert.True(Task.Run(Function() service.RequestSignInCodeAsync(email)).Result.Success)
+            Dim code = RegularExpressions.Regex.Match(mail.ToString(), "Sign-in code for " & email & ": (\d{8})").Groups(1).Value
+            Assert.True(Task.Run(Function() service.SignInAsync(code)).Result.Success)
+        End Using
+        If paid Then server.MarkPaid(email)
+    End Sub
+
+    ''' <summary>
+    ''' Runs the action while a timer on this thread clicks, in each open window, the first button
+    ''' whose text is one of the answers; returns each answered window's title and control texts.
+    ''' </summary>
+    Private Shared Function Answer(action As Action, answers As String()) As String
+        Dim shown As New StringBuilder()
+        Dim unanswered As New Dictionary(Of Form, Date)
+        Using timer As New Timer With {.Interval = 100}
+            AddHandler timer.Tick,
+                Sub()
+                    For Each form In Windows.Forms.Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible).ToArray()
+                        Dim button = Descendants(form).OfType(Of Button)().FirstOrDefault(Function(b) b.Visible AndAlso answers.Contains(b.Text))
+                        If button Is Nothing Then
+                            ' A window that no answer fits is closed after a while: the test then
+                            ' fails instead of waiting for ever.
+                            If Not unanswered.ContainsKey(form) Then unanswered(form) = Date.Now
+                            If Date.Now - unanswered(form) > TimeSpan.FromSeconds(30) Then form.Close()
+                            Continue For
+                        End If
+                        shown.AppendLine(form.Text)
+                        For Each c In Descendants(form)
+                            shown.AppendLine(c.Text)
+                        Next
+                        button.PerformClick()
+                    Next
+                End Sub
+            timer.Start()
+            action()
+        End Using
+        Return shown.ToString()
+    End Function
+
+    Private Shared Iterator Function Descendants(parent As Control) As IEnumerable(Of Control)
+        For Each child As Control In parent.Controls
+            Yield child
+            For Each inner In Descendants(child)
+                Yield inner
+            Next
+        Next
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        server.Dispose()
+        Directory.Delete(Root, True)
+    End Sub
+End Class
