@@ -131,7 +131,7 @@ Partial Public Module ThreadEngine
             End Try
         End Sub
     End Class
-    Private Class LaNotice
+    Friend Class LaNotice
         Inherits TableLayoutPanel
         Public ReadOnly MessageLabel As Label = LaTheme.Label("", False), ActionButton As LaButton = LaTheme.Button("Check details", False, "chevron")
         Private ReadOnly symbol As New LaSymbol
@@ -221,7 +221,7 @@ Partial Public Module ThreadEngine
             UpdateEditText()
         End Sub
     End Class
-    Partial Private Class LaButton
+    Partial Friend Class LaButton
         Inherits Button
         Public Property Primary As Boolean
         Public Property Dark As Boolean

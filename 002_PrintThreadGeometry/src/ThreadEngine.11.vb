@@ -4,7 +4,7 @@ Imports System.Drawing.Drawing2D
 
 Partial Public Module ThreadEngine
 
-    Partial Private Class LaButton : Inherits Button
+    Partial Friend Class LaButton : Inherits Button
 
         Protected Overrides Sub OnPaint(e As PaintEventArgs)
 

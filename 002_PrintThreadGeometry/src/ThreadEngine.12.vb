@@ -105,7 +105,7 @@ Partial Public Module ThreadEngine
         Public dg As Control
         Public dr, dx, dy, ed, ee As Button
         Public du, dv, dz As CheckBox
-        Private ei As LaNotice
+        Friend ei As LaNotice
 
         Public Sub New(other As DialogControls)
             If other IsNot Nothing Then

@@ -47,7 +47,7 @@ Partial Module ThreadEngine
                 For Each job As ThreadJob In check
                     ' Lengths from the Inventor API are in centimetres, so ×10 gives mm; for
                     ' example, 1.2 cm is shown as 12 mm.
-                    If job.Assignment.StartsWith("Lost reference") OrElse job.Assignment.StartsWith("Pattern from") OrElse job.LinkedOversize Then ReportTextBox.Text &= vbCrLf &
+                    If job.Assignment.StartsWith("Verlorenen Bezug") OrElse job.Assignment.StartsWith("Anordnung aus") OrElse job.LinkedOversize Then ReportTextBox.Text &= vbCrLf &
                         job.Name & ": " & job.Assignment & "; Länge=" & Fmt(job.Length * 10) & " mm"
                 Next
                 For Each job As ThreadJob In check

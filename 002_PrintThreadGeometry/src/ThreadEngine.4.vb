@@ -10,8 +10,8 @@ Partial Public Module ThreadEngine
   ''' settings and the chosen row index are updated after the dialog closes.
   ''' </summary>
   Private Function SetupDialog(ByVal app As Inventor.Application, ByVal doc As Inventor.PartDocument, ByVal specs As List(Of ThreadSpec), ByVal warnings As List(Of String), ByVal folder As String, ByRef outputRoot As String, ByRef clearance As Double, ByRef continueFull As Boolean, ByRef allowShallow As Boolean, ByRef completeProfile As Boolean, ByRef selected As Integer, ByVal log As StringBuilder, ByVal owner As IWin32Window) As Integer
-    ' Working copy of the folder. It changes only through the folder browser and is written back
-    ' to outputRoot on close.
+    ' The folder shown at first. Choose folder changes the check's copy (RunState.OutputPath),
+    ' which is written back to outputRoot on close.
     Dim OutputPath As String = outputRoot
     Dim threadFaces = CylinderRuns(doc.ComponentDefinition.SurfaceBodies(1).Faces, Nothing, "Preview")
     ' -1 means no row yet. It is clamped to a valid index whenever rows exist.
@@ -480,12 +480,16 @@ Partial Public Module ThreadEngine
                                             mapButton.Enabled = specs.Count > 0
                                             preview.Text = "Create print copy"
                                           End Sub
-            ' Used by most option changes. It repaints the rows, then hides the details panel,
-            ' because the shown details may no longer match the new settings.
-            Dim CloseAction As Action = Sub()
-                                          RefreshAction()
-                                          ApplyAction()
-                                        End Sub
+            ' The dialog's check (DialogControls.RefreshDialogState) fills the report, the labels and
+            ' the notices and enables the confirm button; Send diagnosis reports from it too.
+            Dim diagnosis As New DialogControls(Nothing) With {.DialogHandlers = New DialogContext2 With {.Owner = form, .Tips = Tips, .RunState = New ConversionView(Nothing) With {.InventorApp = app, .cr = specs, .ct = threadFaces, .PartDoc = doc, .OutputPath = OutputPath, .ReportBuilder = log, .SourcePath = folder}},
+                                                          .db = grid, .ee = preview, .dz = extendToFaceMold, .dv = extendOnPrint, .du = extendShortRuns, .de = clearanceInput, .dx = clearanceUp, .dy = clearanceDown, .dr = mapButton, .ed = printDialog, .ei = importantNotices, .dg = conversionOptions,
+                                                          .HintLabel = HintLabel, .StatusLabel = StatusLabel, .DescriptionLabel = DescriptionLabel, .ReportTextBox = ReportTextBox, .MessageLabel2 = MessageLabel2, .InputBox = InputBox, .SettingsMenuItem = SettingsMenuItem,
+                                                          .EmptyStatePanel = EmptyStatePanel, .EmptyStateLabel = EmptyStateLabel, .PendingRows = PendingRows, .RefreshAction = RefreshAction, .ApplyAction = ApplyAction}
+            ' Used by most option changes. The check repaints the rows, then hides the details
+            ' panel, because the shown details may no longer match the new settings.
+            Dim CloseAction As Action = AddressOf diagnosis.RefreshDialogState
+            diagnosis.CloseAction = CloseAction
             AddHandler clearanceInput.ValueChanged, Sub()
                                                       CloseAction()
                                                     End Sub
@@ -636,26 +640,13 @@ Partial Public Module ThreadEngine
                                         form.DialogResult = DialogResult.OK
                                         form.Close()
                                       End Sub
-            AddHandler selectFolder.Click, Sub()
-                                             Using chooser As New FolderBrowserDialog
-                                               chooser.SelectedPath = OutputPath
-                                               ' Cancelling the folder browser keeps the previous
-                                               ' path and leaves the display unchanged.
-                                               If chooser.ShowDialog(form) <> DialogResult.OK Then Return
-                                               OutputPath = chooser.SelectedPath
-                                             End Using
-                                             InputBox.Text = LaTheme.FolderLabel(OutputPath)
-                                             InputBox.AccessibleDescription = OutputPath
-                                             Tips.SetToolTip(InputBox, OutputPath)
-                                           End Sub
+            AddHandler selectFolder.Click, AddressOf diagnosis.ChooseOutputFolder
             AddHandler menuCopy.Click, Sub()
                                          ' Clipboard.SetText throws on a null or empty string,
                                          ' so an empty report is not copied.
                                          If Not String.IsNullOrEmpty(ReportTextBox.Text) Then Clipboard.SetText(ReportTextBox.Text)
                                        End Sub
             ' Send diagnosis hands the dialog's options to the support draft (DiagnosticMailService).
-            Dim diagnosis As New DialogControls(Nothing) With {.DialogHandlers = New DialogContext2 With {.Owner = form, .RunState = New ConversionView(Nothing) With {.InventorApp = app, .cr = specs}},
-                                                          .ee = preview, .dz = extendToFaceMold, .dv = extendOnPrint, .du = extendShortRuns, .de = clearanceInput}
             AddHandler menuReport.Click, AddressOf diagnosis.CreateSupportDraft
             main.Controls.Add(header, 0, 0)
             main.Controls.Add(notice, 0, 1)
@@ -687,7 +678,7 @@ Partial Public Module ThreadEngine
             continueFull = extendToFaceMold.Checked
             allowShallow = extendShortRuns.Checked
             completeProfile = extendOnPrint.Checked
-            outputRoot = OutputPath
+            outputRoot = diagnosis.DialogHandlers.RunState.OutputPath
             ' Stays -1 only when specs is empty. Otherwise RefreshAction has already clamped it
             ' to a valid row index.
             selected = Progress

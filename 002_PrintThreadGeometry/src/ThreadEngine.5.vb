@@ -108,7 +108,7 @@ Partial Public Module ThreadEngine
                         ' Appends to whatever status was picked above, so this must stay after all
                         ' the status assignments.
                         If s.RecoverLostHole Then
-                            If s.Jobs.Exists(Function(j) j.Assignment.StartsWith("Lost reference")) Then
+                            If s.Jobs.Exists(Function(j) j.Assignment.StartsWith("Verlorenen Bezug")) Then
                                 row.Cells("c6").Value = row.Cells("c6").Value.ToString() & " / Bezug korrigiert"
                             End If
                         End If

@@ -64,17 +64,22 @@ Public NotInheritable Class EngineFixture
     End Sub
 
     ''' <summary>
-    ''' Runs the action while a timer on this thread clicks, in each open window, the first button
-    ''' whose text is one of the answers; returns each answered window's title and control texts.
+    ''' Runs the action while a timer on this thread clicks, in the window on top, the first enabled
+    ''' button whose text is one of the answers, each answer once; a folder browser first gets the
+    ''' answer that is a folder selected. Returns each answered window's title and control texts.
     ''' </summary>
     Private Shared Function Answer(action As Action, answers As String()) As String
         Dim shown As New StringBuilder()
         Dim unanswered As New Dictionary(Of Form, Date)
+        Dim left As New List(Of String)(answers)
         Using timer As New Timer With {.Interval = 100}
             AddHandler timer.Tick,
                 Sub()
-                    For Each form In Windows.Forms.Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible).ToArray()
-                        Dim button = Descendants(form).OfType(Of Button)().FirstOrDefault(Function(b) b.Visible AndAlso answers.Contains(b.Text))
+                    For Each form In Windows.Forms.Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible).Reverse().Take(1).ToArray()
+                        For Each tree In Descendants(form).OfType(Of TreeView)()
+                            SelectFolder(tree, left.Find(AddressOf Path.IsPathRooted))
+                        Next
+                        Dim button = Descendants(form).OfType(Of Button)().FirstOrDefault(Function(b) b.Visible AndAlso b.Enabled AndAlso left.Contains(b.Text))
                         If button Is Nothing Then
                             ' A window that no answer fits is closed after a while: the test then
                             ' fails instead of waiting for ever.
@@ -86,7 +91,9 @@ Public NotInheritable Class EngineFixture
                         For Each c In Descendants(form)
                             shown.AppendLine(c.Text)
                         Next
-                        button.PerformClick()
+                        left.Remove(button.Text)
+                        ' Clicked after this tick: a window that the click opens gets its ticks.
+                        form.BeginInvoke(New Action(AddressOf button.PerformClick))
                     Next
                 End Sub
             timer.Start()
@@ -94,6 +101,16 @@ Public NotInheritable Class EngineFixture
         End Using
         Return shown.ToString()
     End Function
+
+    ''' <summary>Selects the folder in a folder browser's tree, opening the folders on its way.</summary>
+    Private Shared Sub SelectFolder(tree As TreeView, folder As String)
+        Dim node = tree.Nodes(0).Nodes.Cast(Of TreeNode)().First(Function(n) n.Text = "My Computer")
+        Do Until CStr(node.Tag) = folder
+            node.Expand()
+            node = node.Nodes.Cast(Of TreeNode)().First(Function(n) CStr(n.Tag) = folder OrElse folder.StartsWith(CStr(n.Tag).TrimEnd("/"c) & "/"))
+        Loop
+        tree.SelectedNode = node
+    End Sub
 
     Private Shared Iterator Function Descendants(parent As Control) As IEnumerable(Of Control)
         For Each child As Control In parent.Controls

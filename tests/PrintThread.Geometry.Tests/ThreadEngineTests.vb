@@ -9,6 +9,12 @@ Public NotInheritable Class ThreadEngineTests
         """Features"": [{""Kind"": ""Thread"", ""Name"": ""Thread1"", ""ThreadDepth"": {""Value"": 2}, ""ThreadOffset"": {""Value"": 0}, ""ThreadedFaces"": [1], ""StartEdges"": [{""Face"": 1, ""Edge"": 2}], " &
         """ThreadInfo"": {""ThreadDesignation"": ""M8x1.25"", ""ThreadType"": ""ISO Metric profile"", ""Pitch"": 1.25, ""Metric"": true, ""RightHanded"": true, " &
         """ThreadBasePoints"": [{""X"": 0, ""Y"": 0, ""Z"": 2000002.5}], ""ThreadDirection"": {""X"": 0, ""Y"": 0, ""Z"": -1}}}]}"
+    ' A rod along z, 25 mm long, and an M8 thread 20 mm down from its top.
+    Private Const Rod = "{""Bodies"": [{""Volume"": 1.2566370614359, ""RangeBox"": {""MinPoint"": {""X"": -0.4, ""Y"": -0.4, ""Z"": 0}, ""MaxPoint"": {""X"": 0.4, ""Y"": 0.4, ""Z"": 2.5}}, " &
+        """Faces"": [{""SurfaceType"": ""kCylinderSurface"", ""BasePoint"": {""X"": 0, ""Y"": 0, ""Z"": 0}, ""Axis"": {""X"": 0, ""Y"": 0, ""Z"": 1}, ""Radius"": 0.4, ""Low"": 0, ""High"": 2.5}]}], ""Features"": ["
+    Private Const M8Thread = "{""Kind"": ""Thread"", ""Name"": ""Thread"", ""ThreadDepth"": {""Value"": 2}, ""ThreadOffset"": {""Value"": 0}, ""ThreadedFaces"": [1], ""StartEdges"": [{""Face"": 1, ""Edge"": 2}], " &
+        """ThreadInfo"": {""ThreadDesignation"": ""M8x1.25"", ""ThreadType"": ""ISO Metric profile"", ""Pitch"": 1.25, ""Metric"": true, ""RightHanded"": true, " &
+        """ThreadBasePoints"": [{""X"": 0, ""Y"": 0, ""Z"": 2.5}], ""ThreadDirection"": {""X"": 0, ""Y"": 0, ""Z"": -1}}}"
     Private ReadOnly kit As EngineFixture
 
     Public Sub New(fixture As EngineFixture)
@@ -21,6 +27,9 @@ Public NotInheritable Class ThreadEngineTests
 
         Dim run = kit.CreatePrintCopy(app, True, "Create print copy", "Close")
 
+        Assert.Contains("1 threads selected" & Environment.NewLine, run.Shown)
+        Assert.Contains("1 selected thread locations ready; 0 features deselected. Output: IPT + STL (high resolution / mm).", run.Shown)
+        Assert.Contains("Internal +0.15 mm · External −0.15 mm", run.Shown)
         Assert.Contains("1 thread locations created · IPT + STL", run.Shown)
         Assert.Equal({"Bolt_3D_Threads.ipt", "Bolt_3D_Threads_mm.stl"}, Saved(run.Root))
         Dim folder = Assert.Single(Directory.GetDirectories(run.Root))
@@ -49,6 +58,29 @@ Public NotInheritable Class ThreadEngineTests
         Assert.Contains("3D Print Thread – Generation cancelled", run.Shown)
         Assert.Contains(message, run.Shown)
         Assert.Empty(Saved(run.Root))
+    End Sub
+
+    <Theory>
+    <InlineData(Rod & "]}", "No thread detected. Add a thread.", "Select at least one thread or add a manual thread.")>
+    <InlineData(Rod & M8Thread & ", " & M8Thread & "]}", "2 conflicting threads · Please check", "Gewindebereiche überschneiden sich")>
+    Public Sub A_selection_that_cannot_be_generated_is_named_in_the_setup_and_cannot_be_created(part As String, description As String, report As String)
+        Dim run = kit.CreatePrintCopy(EngineFixture.StartInventor(Written(part)), True, "Create print copy", "Cancel", "Close")
+
+        Assert.Contains(description & Environment.NewLine, run.Shown)
+        Assert.Contains(report, run.Shown)
+        Assert.DoesNotContain("Generation cancelled", run.Shown)
+        Assert.Empty(Saved(run.Root))
+    End Sub
+
+    <Fact>
+    Public Sub A_folder_chosen_in_the_setup_receives_the_copy_and_is_remembered()
+        Dim chosen = Directory.CreateDirectory(Path.Combine(kit.Root, Path.GetRandomFileName())).FullName
+
+        Dim run = kit.CreatePrintCopy(EngineFixture.StartInventor(Bolt), True, "Choose folder", chosen, "OK", "Create print copy", "Close")
+
+        Assert.Equal(chosen, UserSettingsService.GetOutputRoot())
+        Assert.Empty(Saved(run.Root))
+        Assert.Equal({"Bolt_3D_Threads.ipt", "Bolt_3D_Threads_mm.stl"}, Saved(chosen))
     End Sub
 
     <Fact>
