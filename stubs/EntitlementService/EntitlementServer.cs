@@ -147,7 +147,12 @@ public sealed class EntitlementServer : IDisposable
                     ? (200, new { allowed = true, validUntilUtc = DateTimeOffset.UtcNow.AddDays(30), code = "active" })
                     : device.Sandbox ? (401, null) : Problem("trial_expired");
             case "/v1/license/deactivate":
-                devices.Remove(bearer);
+                // A Stripe TEST device stays, so that its activation can be activated again.
+                if (!device.Sandbox)
+                {
+                    devices.Remove(bearer);
+                }
+
                 return (200, new { });
             default:
                 return (404, null);
