@@ -369,14 +369,36 @@ Partial Public Module ThreadEngine
                 ' literal pixels.
                 dialog.Text = title : dialog.Font = LaTheme.Typeface(12) : dialog.BackColor = LaTheme.Paper : dialog.ForeColor = LaTheme.Ink : dialog.AutoScaleMode = AutoScaleMode.None
                 dialog.AutoSize = True : dialog.AutoSizeMode = AutoSizeMode.GrowAndShrink : dialog.FormBorderStyle = FormBorderStyle.FixedDialog : dialog.MaximizeBox = False : dialog.MinimizeBox = False : dialog.StartPosition = FormStartPosition.CenterParent
+                ' One button per result of the set, each named as its result reads.
+                Dim results As DialogResult()
+                Select Case buttons
+                    Case MessageBoxButtons.OKCancel : results = {DialogResult.OK, DialogResult.Cancel}
+                    Case MessageBoxButtons.YesNo : results = {DialogResult.Yes, DialogResult.No}
+                    Case MessageBoxButtons.YesNoCancel : results = {DialogResult.Yes, DialogResult.No, DialogResult.Cancel}
+                    Case MessageBoxButtons.RetryCancel : results = {DialogResult.Retry, DialogResult.Cancel}
+                    Case MessageBoxButtons.AbortRetryIgnore : results = {DialogResult.Abort, DialogResult.Retry, DialogResult.Ignore}
+                    Case Else : results = {DialogResult.OK}
+                End Select
+                Dim glyph = If(icon = MessageBoxIcon.Information, SystemIcons.Information, If(icon = MessageBoxIcon.Warning, SystemIcons.Warning,
+                            If(icon = MessageBoxIcon.Error, SystemIcons.Error, If(icon = MessageBoxIcon.Question, SystemIcons.Question, Nothing))))
                 Dim content = New FlowLayoutPanel() With {.AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink, .FlowDirection = FlowDirection.TopDown, .WrapContents = False, .Padding = New Padding(22)},
-                        body = LaTheme.Label(message, False), ok = LaTheme.Button("OK", True, "")
+                        body = LaTheme.Label(message, False), ok = LaTheme.Button(results(0).ToString(), True, ""),
+                        row = New FlowLayoutPanel() With {.AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink, .WrapContents = False, .Margin = New Padding(0)}
                 ' A maximum height of 0 leaves height unbounded, so long messages wrap at 620 px
                 ' and grow downward.
-                body.MaximumSize = New Size(620, 0) : body.Margin = New Padding(0, 0, 0, 18) : ok.DialogResult = DialogResult.OK : ok.Width = 110
-                ' Both AcceptButton and CancelButton point to ok, so Enter and Esc each click it
-                ' and the result is OK.
-                content.Controls.Add(body) : content.Controls.Add(ok) : dialog.Controls.Add(content) : dialog.AcceptButton = ok : dialog.CancelButton = ok
+                body.MaximumSize = New Size(620, 0) : body.Margin = New Padding(0, 0, 0, 18) : ok.DialogResult = results(0) : ok.Width = 110 : row.Controls.Add(ok)
+                For Each result In results.Skip(1)
+                    Dim other = LaTheme.Button(result.ToString(), False, "") : other.DialogResult = result : other.Width = 110 : row.Controls.Add(other)
+                Next
+                ' The icon stands above the message; None shows none.
+                If glyph IsNot Nothing Then
+                    Dim mark As New Panel With {.Size = glyph.Size, .Margin = New Padding(0, 0, 0, 12)}
+                    AddHandler mark.Paint, Sub(sender, e) e.Graphics.DrawIcon(glyph, 0, 0)
+                    content.Controls.Add(mark)
+                End If
+                ' Enter clicks the first button and Esc the last, so a lone OK answers both with
+                ' OK.
+                content.Controls.Add(body) : content.Controls.Add(row) : dialog.Controls.Add(content) : dialog.AcceptButton = ok : dialog.CancelButton = row.Controls(row.Controls.Count - 1)
                 ' Fitting waits for Shown, when AutoSize has already given the dialog its final
                 ' size.
                 AddHandler dialog.Shown, Sub() LaTheme.FitToScreen(dialog)

@@ -283,7 +283,7 @@ Partial Public Module ThreadEngine
             ' Grid.CurrentRow.ErrorText from being read on a missing row. The panel shows for a
             ' selected thread whose mapping is incomplete, whose details are open, or whose row
             ' has an error.
-            ConvertPanel.Visible = spec IsNot Nothing AndAlso spec.SelectedForConversion AndAlso (Not MappingComplete(spec) OrElse SelectedIndex >= 0 OrElse Grid.CurrentRow.ErrorText <> "")
+            ConvertPanel.Visible = spec IsNot Nothing AndAlso spec.SelectedForConversion AndAlso (Not MappingComplete(spec) OrElse SelectedIndex = Grid.CurrentRow.Index OrElse Grid.CurrentRow.ErrorText <> "")
             SelectFaceButton.Visible = spec IsNot Nothing AndAlso spec.Supported
             ' The tooltip changes only when a thread is current, so with no selection the last one
             ' stays.

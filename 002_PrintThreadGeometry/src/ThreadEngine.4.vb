@@ -129,7 +129,7 @@ Partial Public Module ThreadEngine
             grid.SelectionMode = DataGridViewSelectionMode.FullRowSelect
             grid.MultiSelect = False
             grid.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
-            grid.EditMode = DataGridViewEditMode.EditProgrammatically
+            grid.EditMode = DataGridViewEditMode.EditOnKeystrokeOrF2
             Dim selectionColumn As New DataGridViewCheckBoxColumn
             selectionColumn.Name = "Generate"
             selectionColumn.HeaderText = ""
@@ -395,7 +395,7 @@ Partial Public Module ThreadEngine
             AddHandler SeparatorPanel.Paint, Sub(sender, e)
                                                ' Draws the one-pixel line along the top edge that
                                                ' separates the footer from the scrolling content.
-                                               e.Graphics.DrawLine(New Pen(LaTheme.Line), 0, 0, SeparatorPanel.Width, 0)
+                                               Using pen As New Pen(LaTheme.Line) : e.Graphics.DrawLine(pen, 0, 0, SeparatorPanel.Width, 0) : End Using
                                              End Sub
             Dim DescriptionLabel As Label = LaTheme.Label("", False)
             DescriptionLabel.Margin = New Padding(0, 4, 12, 4)
@@ -589,6 +589,9 @@ Partial Public Module ThreadEngine
                                          ' closes details. Header clicks have RowIndex −1 and
                                          ' are ignored.
                                          If e.RowIndex < 0 OrElse e.RowIndex >= specs.Count OrElse e.ColumnIndex <> grid.Columns("DetailAktion").Index Then Return
+                                         ' The open row closes before the selection below can
+                                         ' hide its panel, which SelectAction would then reopen.
+                                         If DetailsPanel.Visible AndAlso SelectedIndex = e.RowIndex Then SelectAction(e.RowIndex) : Return
                                          grid.ClearSelection()
                                          grid.CurrentCell = grid.Rows(e.RowIndex).Cells("c2")
                                          grid.Rows(e.RowIndex).Selected = True

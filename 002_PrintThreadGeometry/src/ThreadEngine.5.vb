@@ -32,8 +32,10 @@ Partial Public Module ThreadEngine
             Next
             row.Cells("c5").Value = String.Join("; ", lengths.ToArray())
             ' Blanked first so that deselected rows, or rows that are not ready, never show a
-            ' depth left over from a previous refresh.
+            ' depth or profile message left over from a previous refresh.
             row.Cells("RadialeTiefe").Value = ""
+            row.Cells("RadialeTiefe").ToolTipText = ""
+            row.Cells("c6").ToolTipText = ""
 
             If s.SelectedForConversion = False Then
                 row.Cells("c6").Value = "Not selected"
@@ -67,14 +69,18 @@ Partial Public Module ThreadEngine
                     ' Declared outside the loop so that the Catch block can still report the depth
                     ' of the job that was being configured when the failure happened.
                     Dim checkedJob As ThreadJob = Nothing
+                    ' Whether checkedJob's depth is already in profileDepths.
+                    Dim checkedListed = False
                     Try
                         For Each j In s.Jobs
                             checkedJob = JobForMode(s, j, runs, through)
+                            checkedListed = False
                             ' ConfigureProfile sets the radii and flags that are read below, so it
                             ' must run before the depth and the flags are taken.
                             ConfigureProfile(checkedJob, clearance, allowShallow, fullProfile)
                             ' Radial depth in mm, e.g. major 0.5 cm and minor 0.42 cm give 0.8.
                             profileDepths.Add(Fmt((checkedJob.MajorRadius - checkedJob.MinorRadius) * 10))
+                            checkedListed = True
                             profileMessages.Add(
                                 ProfileDepthMessage(checkedJob) & Chr(13) & Chr(10) & checkedJob.Assignment)
                             shallow = shallow OrElse checkedJob.ShallowProfile
@@ -114,13 +120,13 @@ Partial Public Module ThreadEngine
                         End If
                     Catch ex As Exception
                         ' Depths from jobs that finished before the failure are kept. The failing
-                        ' job's depth is added only when it is positive.
-                        If checkedJob IsNot Nothing AndAlso
+                        ' job's depth is added only when it is positive and not yet listed.
+                        If checkedJob IsNot Nothing AndAlso Not checkedListed AndAlso
                             checkedJob.MajorRadius > checkedJob.MinorRadius Then
 
                             profileDepths.Add(Fmt((checkedJob.MajorRadius - checkedJob.MinorRadius) * 10))
-                            row.Cells("RadialeTiefe").Value = String.Join("; ", profileDepths.ToArray())
                         End If
+                        row.Cells("RadialeTiefe").Value = String.Join("; ", profileDepths.ToArray())
                         row.Cells("RadialeTiefe").ToolTipText = ex.Message
                         row.Cells("c6").Value = "Profile blocked"
                         row.ErrorText = ex.Message

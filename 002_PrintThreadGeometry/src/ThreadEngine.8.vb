@@ -484,7 +484,7 @@ Partial Public Module ThreadEngine
                                    path As String,
                                    log As StringBuilder)
         Dim translator = CType(app.ApplicationAddIns.ItemById(
-            "{81CA7D27-2DBE-4058-8188-9136F85FC859}"), Inventor.TranslatorAddIn)
+            "{533E9A98-FC3B-11D4-8E7E-0010B541CD80}"), Inventor.TranslatorAddIn)
         If Not translator.Activated Then translator.Activate()
         Dim context As Inventor.TranslationContext =
             app.TransientObjects.CreateTranslationContext()

@@ -456,7 +456,8 @@ Public Class CommandManager
 End Class
 
 Public Class ApplicationAddIns
-    Private ReadOnly list As New List(Of ApplicationAddIn) From {New TranslatorAddIn("{81CA7D27-2DBE-4058-8188-9136F85FC859}", "Translator: STL")}
+    Private ReadOnly list As New List(Of ApplicationAddIn) From {New TranslatorAddIn("{533E9A98-FC3B-11D4-8E7E-0010B541CD80}", "Translator: STL"),
+        New TranslatorAddIn("{81CA7D27-2DBE-4058-8188-9136F85FC859}", "Translator: STL Import", False)}
 
     Public Function ItemById(ClientId As String) As ApplicationAddIn
         Dim found = list.Find(Function(a) String.Equals(a.ClientId, ClientId, StringComparison.OrdinalIgnoreCase))
@@ -483,16 +484,20 @@ End Class
 ''' <summary>
 ''' The STL translator: writes the part's bodies as the 12 triangles of their range box, in the
 ''' units the options ask for (ExportUnits 2 in, 4 cm, 5 mm, 6 m), as binary STL (OutputFileType 0).
+''' The STL import translator offers no save options.
 ''' </summary>
 Public Class TranslatorAddIn
     Inherits ApplicationAddIn
 
-    Friend Sub New(id As String, name As String)
+    Private ReadOnly saves As Boolean
+
+    Friend Sub New(id As String, name As String, Optional saves As Boolean = True)
         MyBase.New(id, name)
+        Me.saves = saves
     End Sub
 
     Public Function HasSaveCopyAsOptions(SourceObject As Object, Context As TranslationContext, Options As NameValueMap) As Boolean
-        If Not TypeOf SourceObject Is PartDocument Then Return False
+        If Not saves OrElse Not TypeOf SourceObject Is PartDocument Then Return False
         For Each pair In {("Resolution", CObj(1)), ("ExportUnits", CObj(4)), ("OutputFileType", CObj(0)), ("ExportFileStructure", CObj(0)), ("ExportColor", CObj(True))}
             If Options.Value(pair.Item1) Is Nothing Then Options.Value(pair.Item1) = pair.Item2
         Next
