@@ -65,8 +65,9 @@ namespace PrintThread.AddIn
         {
             var info = BuildStartInfo(executable, stlPath);
             // Process.Start can return null without throwing, and that case is reported as a
-            // failure here.
-            if (Process.Start(info) is null)
+            // failure here. Disposing releases the handle only; the slicer keeps running.
+            using var process = Process.Start(info);
+            if (process is null)
                 throw new InvalidOperationException("The slicer could not be started.");
         }
     }
@@ -190,12 +191,12 @@ namespace PrintThread.AddIn
         public static void EnsureWritableOutputRoot(string outputRoot)
         {
             if (string.IsNullOrWhiteSpace(outputRoot)) throw new IOException("Choose an output folder.");
-            Directory.CreateDirectory(outputRoot);
             // A random name keeps the probe from colliding with existing files or with concurrent
             // checks.
             var probe = Path.Combine(outputRoot, $".printthread-write-{Guid.NewGuid():N}.tmp");
             try
             {
+                Directory.CreateDirectory(outputRoot);
                 using (File.Create(probe)) { }
             }
             catch (Exception exception) when (exception is IOException or UnauthorizedAccessException)
