@@ -4,26 +4,26 @@ Partial Module ThreadEngine
     Partial Friend NotInheritable Class DialogControls
 
         Friend Sub RefreshDialogState()
-            du.Enabled = Not dv.Checked
-            du.Visible = Not dv.Checked
-            HintLabel.Text = "Internal +" & de.Value.ToString(
+            ShallowSwitch.Enabled = Not FullProfileSwitch.Checked
+            ShallowSwitch.Visible = Not FullProfileSwitch.Checked
+            HintLabel.Text = "Internal +" & ClearanceInput.Value.ToString(
                 "0.00", Globalization.CultureInfo.GetCultureInfo("en-US")
-            ) & " mm · External −" & de.Value.ToString(
+            ) & " mm · External −" & ClearanceInput.Value.ToString(
                 "0.00", Globalization.CultureInfo.GetCultureInfo("en-US")
             ) & " mm"
-            dx.Enabled = de.Value < de.Maximum
-            dy.Enabled = de.Value > de.Minimum
-            dg.AccessibleDescription = If(dv.Checked, "Full profile", "Existing bore") & "; Fortsetzen " & If(dz.Checked, "ein", "aus")
-            SettingsMenuItem.Enabled = DialogHandlers.RunState.cr.Exists(Function(s As ThreadSpec) MappingComplete(s))
-            StatusLabel.Text = If(dv.Checked, "Full profile: internal crests are about 25% flat. Bore adjustments are shown " &
+            ClearanceUp.Enabled = ClearanceInput.Value < ClearanceInput.Maximum
+            ClearanceDown.Enabled = ClearanceInput.Value > ClearanceInput.Minimum
+            ConversionOptions.AccessibleDescription = If(FullProfileSwitch.Checked, "Full profile", "Existing bore") & "; Fortsetzen " & If(ExtendFullSwitch.Checked, "ein", "aus")
+            SelectMappedMenuItem.Enabled = DialogHandlers.RunState.Threads.Exists(Function(s As ThreadSpec) MappingComplete(s))
+            StatusLabel.Text = If(FullProfileSwitch.Checked, "Full profile: internal crests are about 25% flat. Bore adjustments are shown " &
                          "before generation.", "Shallow profile: reduced flank height. The existing bore limits the depth.")
-            RefreshSelectionRows(db, DialogHandlers.RunState.cr, DialogHandlers.RunState.ct, dz.Checked, de.Value, du.Checked, dv.Checked)
-            PendingRows = MarkThreadConflictRows(db, DialogHandlers.RunState.cr, DialogHandlers.RunState.ct, dz.Checked, de.Value, du.Checked, dv.Checked)
-            dr.Enabled = Not db.CurrentRow Is Nothing AndAlso
-                        db.CurrentRow.Index < DialogHandlers.RunState.cr.Count AndAlso
-                        DialogHandlers.RunState.cr(db.CurrentRow.Index).SelectedForConversion AndAlso
-                        DialogHandlers.RunState.cr(db.CurrentRow.Index).Supported
-            ed.Enabled = DialogHandlers.RunState.cr.TrueForAll(Function(s As ThreadSpec) _
+            RefreshSelectionRows(Grid, DialogHandlers.RunState.Threads, DialogHandlers.RunState.BodyRuns, ExtendFullSwitch.Checked, ClearanceInput.Value, ShallowSwitch.Checked, FullProfileSwitch.Checked)
+            ConflictRows = MarkThreadConflictRows(Grid, DialogHandlers.RunState.Threads, DialogHandlers.RunState.BodyRuns, ExtendFullSwitch.Checked, ClearanceInput.Value, ShallowSwitch.Checked, FullProfileSwitch.Checked)
+            MapButton.Enabled = Not Grid.CurrentRow Is Nothing AndAlso
+                        Grid.CurrentRow.Index < DialogHandlers.RunState.Threads.Count AndAlso
+                        DialogHandlers.RunState.Threads(Grid.CurrentRow.Index).SelectedForConversion AndAlso
+                        DialogHandlers.RunState.Threads(Grid.CurrentRow.Index).Supported
+            PrintButton.Enabled = DialogHandlers.RunState.Threads.TrueForAll(Function(s As ThreadSpec) _
                            Not s.SelectedForConversion OrElse
                            (s.Supported AndAlso s.ExpectedCount > 0 AndAlso s.Jobs.Count = s.ExpectedCount))
             Dim jobs As List(Of ThreadJob) = Nothing
@@ -32,18 +32,18 @@ Partial Module ThreadEngine
                 ' are validated.
                 Need(DialogHandlers.RunState.OutputPath.Length <= 110, "Choose a shorter output folder, for example C:\3D_Print.")
                 Dim check As List(Of ThreadJob) =
-                ValidateJobs(DialogHandlers.RunState.PartDoc, DialogHandlers.RunState.cr, de.Value, dz.Checked, du.Checked, dv.Checked)
+                ValidateJobs(DialogHandlers.RunState.PartDoc, DialogHandlers.RunState.Threads, ClearanceInput.Value, ExtendFullSwitch.Checked, ShallowSwitch.Checked, FullProfileSwitch.Checked)
                 ' jobs is set only after ValidateJobs returns. If anything above throws, it stays
-                ' Nothing, and the check at 109 relies on that.
+                ' Nothing, and the notices check below relies on that.
                 jobs = check
                 ' The confirm button is enabled only on this success path. The Catch block turns
                 ' it off again.
-                ee.Enabled = True
+                CreateButton.Enabled = True
                 Dim shallow As List(Of ThreadJob) = check.FindAll(Function(j As ThreadJob) j.ShallowProfile)
-                ' Red marks a shallow profile, but 81 resets the colour to Ink when any job needs
-                ' core fill, so build-up wins over shallow.
+                ' Red marks a shallow profile, but the build-up check below resets the colour to Ink
+                ' when any job needs core fill, so build-up wins over shallow.
                 ReportTextBox.ForeColor = If(shallow.Count > 0, LaTheme.Red, LaTheme.Ink)
-                ReportTextBox.Text = check.Count.ToString() & " selected thread locations ready; " & DialogHandlers.RunState.cr.FindAll(Function(s As ThreadSpec) Not s.SelectedForConversion).Count.ToString() & " features deselected. Output: IPT + STL (high resolution / mm)."
+                ReportTextBox.Text = check.Count.ToString() & " selected thread locations ready; " & DialogHandlers.RunState.Threads.FindAll(Function(s As ThreadSpec) Not s.SelectedForConversion).Count.ToString() & " features deselected. Output: IPT + STL (high resolution / mm)."
                 For Each job As ThreadJob In check
                     ' Lengths from the Inventor API are in centimetres, so ×10 gives mm; for
                     ' example, 1.2 cm is shown as 12 mm.
@@ -56,10 +56,10 @@ Partial Module ThreadEngine
                     If job.Length < 2 * job.Pitch Then ReportTextBox.Text &= vbCrLf &
                         "KURZES GEWINDE " & job.Name & ": " & Fmt(job.Length / job.Pitch) & " pitches; length remains " & Fmt(job.Length * 10) & " mm."
                     If job.LinkedOversize Then ReportTextBox.Text &= vbCrLf &
-                        "ROHMASS " & job.Name & ": Ø" & Fmt(job.OriginalRadius * 20) & " to target outside diameter" & Fmt(job.DiameterMM - de.Value) & " mm; only in the selected print-copy region."
+                        "ROHMASS " & job.Name & ": Ø" & Fmt(job.OriginalRadius * 20) & " to target outside diameter" & Fmt(job.DiameterMM - ClearanceInput.Value) & " mm; only in the selected print-copy region."
                 Next
                 Dim build As List(Of ThreadJob) = check.FindAll(Function(j As ThreadJob) j.NeedsCoreFill)
-                If dv.Checked AndAlso check.Exists(Function(j As ThreadJob) j.Internal) Then ReportTextBox.Text &= vbCrLf &
+                If FullProfileSwitch.Checked AndAlso check.Exists(Function(j As ThreadJob) j.Internal) Then ReportTextBox.Text &= vbCrLf &
                     "FULL PROFILE: internal threads have about 25% flat crest per pitch; pitch and " & "target outside diameter remain unchanged."
                 If build.Count > 0 Then
                     ReportTextBox.ForeColor = LaTheme.Ink
@@ -75,10 +75,10 @@ Partial Module ThreadEngine
                     Next
                 End If
             Catch ex As Exception
-                ee.Enabled = False
+                CreateButton.Enabled = False
                 ReportTextBox.ForeColor = LaTheme.Red
                 ReportTextBox.Text = ex.Message
-                If DialogHandlers.RunState.cr.Exists(Function(s As ThreadSpec) s.SelectedForConversion AndAlso Not MappingComplete(s)) Then ReportTextBox.Text &=
+                If DialogHandlers.RunState.Threads.Exists(Function(s As ThreadSpec) s.SelectedForConversion AndAlso Not MappingComplete(s)) Then ReportTextBox.Text &=
                 vbCrLf & "Map or deselect missing locations. 'Select fully mapped threads' selects all fully captured locations."
             End Try
             ' Move the caret back to the top so the first line, the summary or the error message,
@@ -88,16 +88,16 @@ Partial Module ThreadEngine
             ReportTextBox.ScrollToCaret()
             RefreshAction.Invoke()
             ApplyAction.Invoke()
-            DialogHandlers.Tips.SetToolTip(InputBox, DialogHandlers.RunState.OutputPath)
+            DialogHandlers.Tips.SetToolTip(OutputFolderBox, DialogHandlers.RunState.OutputPath)
             ' When confirming is blocked, the button tooltip carries the full report so the reason
             ' is visible on hover.
-            DialogHandlers.Tips.SetToolTip(ee, If(ee.Enabled, "Create threads in the print copy and save IPT and STL.", ReportTextBox.Text))
-            DescriptionLabel.ForeColor = If(ee.Enabled, LaTheme.Ink, LaTheme.Amber)
+            DialogHandlers.Tips.SetToolTip(CreateButton, If(CreateButton.Enabled, "Create threads in the print copy and save IPT and STL.", ReportTextBox.Text))
+            DescriptionLabel.ForeColor = If(CreateButton.Enabled, LaTheme.Ink, LaTheme.Amber)
             Dim notices As New List(Of String)
-            ' On failure, jobs is Nothing or ee is off, and the notices fall back to the report
-            ' text.
-            If Not jobs Is Nothing AndAlso ee.Enabled Then
-                Dim selected As Integer = DialogHandlers.RunState.cr.FindAll(Function(s As ThreadSpec) s.SelectedForConversion).Count
+            ' On failure, jobs is Nothing or CreateButton is off, and the notices fall back to the
+            ' report text.
+            If Not jobs Is Nothing AndAlso CreateButton.Enabled Then
+                Dim selected As Integer = DialogHandlers.RunState.Threads.FindAll(Function(s As ThreadSpec) s.SelectedForConversion).Count
                 DescriptionLabel.Text = If(selected <> jobs.Count,
                     selected.ToString() & " threads · " & jobs.Count.ToString() & " thread locations selected",
                     jobs.Count.ToString() & " threads selected")
@@ -105,22 +105,22 @@ Partial Module ThreadEngine
                     If j.NeedsCoreFill Then notices.Add(j.Name & ": the bore is adjusted in the print copy only.")
                     ' Only the part of the name before '#' is shown, and dots in the formatted
                     ' numbers are replaced with commas.
-                    If j.LinkedOversize Then notices.Add(j.Name.Split("#"c)(0).Trim() & ": outside diameter " & Fmt(j.OriginalRadius * 20).Replace(".", ",") & " → " & Fmt(j.DiameterMM - de.Value).Replace(".", ",") & " mm · Only in the selected print-copy region")
+                    If j.LinkedOversize Then notices.Add(j.Name.Split("#"c)(0).Trim() & ": outside diameter " & Fmt(j.OriginalRadius * 20).Replace(".", ",") & " → " & Fmt(j.DiameterMM - ClearanceInput.Value).Replace(".", ",") & " mm · Only in the selected print-copy region")
                     If j.ShallowProfile Then notices.Add(j.Name & ": shallow print profile, reduced flank height; fit and load capacity are unverified.")
                     ' Every short job sets the same tooltip text, so repeated calls leave one
                     ' message.
-                    If j.Length < 2 * j.Pitch Then DialogHandlers.Tips.SetToolTip(db, "Short threads: length stays unchanged. See the affected row for details.")
+                    If j.Length < 2 * j.Pitch Then DialogHandlers.Tips.SetToolTip(Grid, "Short threads: length stays unchanged. See the affected row for details.")
                 Next
             Else
                 ' Messages are checked in this priority: nothing selected, then incomplete
                 ' mapping, then conflicts, then the first report line.
-                Dim failed As ThreadSpec = DialogHandlers.RunState.cr.Find(Function(s As ThreadSpec) s.SelectedForConversion AndAlso Not MappingComplete(s))
-                If Not DialogHandlers.RunState.cr.Exists(Function(s As ThreadSpec) s.SelectedForConversion) Then
-                    DescriptionLabel.Text = If(DialogHandlers.RunState.cr.Count = 0, "No thread detected. Add a thread.", "Select at least one thread.")
+                Dim failed As ThreadSpec = DialogHandlers.RunState.Threads.Find(Function(s As ThreadSpec) s.SelectedForConversion AndAlso Not MappingComplete(s))
+                If Not DialogHandlers.RunState.Threads.Exists(Function(s As ThreadSpec) s.SelectedForConversion) Then
+                    DescriptionLabel.Text = If(DialogHandlers.RunState.Threads.Count = 0, "No thread detected. Add a thread.", "Select at least one thread.")
                 ElseIf failed IsNot Nothing Then
                     DescriptionLabel.Text = If(failed.Supported, "Face for " & failed.Name & " missing. Map or deselect it.", failed.Name & ": unsupported thread type. Deselect it.")
-                ElseIf PendingRows.Count > 0 Then
-                    DescriptionLabel.Text = PendingRows.Count.ToString() & " conflicting threads · Please check"
+                ElseIf ConflictRows.Count > 0 Then
+                    DescriptionLabel.Text = ConflictRows.Count.ToString() & " conflicting threads · Please check"
                 Else
                     ' Only the first line is shown, which is the exception message when validation
                     ' failed.
@@ -130,52 +130,52 @@ Partial Module ThreadEngine
                 notices.Add(ReportTextBox.Text)
             End If
             DialogHandlers.Tips.SetToolTip(DescriptionLabel, ReportTextBox.Text)
-            ei.Message = String.Join(vbCrLf, notices.ToArray())
-            ei.MessageLabel.ForeColor = If(ee.Enabled, LaTheme.Ink, LaTheme.Amber)
-            ei.Visible = notices.Count > 0
-            ei.ActionButton.Text = If(PendingRows.Count > 0, "Show conflict", "Check details")
-            MessageLabel2.Visible = ee.Enabled
-            LaTheme.SizeThreadRows(db, DialogHandlers.RunState.cr)
-            EmptyStatePanel.Height = If(DialogHandlers.RunState.cr.Count = 0, EmptyStateLabel.PreferredHeight + 24, db.Height)
-            db.Invalidate()
+            ImportantNotices.Message = String.Join(vbCrLf, notices.ToArray())
+            ImportantNotices.MessageLabel.ForeColor = If(CreateButton.Enabled, LaTheme.Ink, LaTheme.Amber)
+            ImportantNotices.Visible = notices.Count > 0
+            ImportantNotices.ActionButton.Text = If(ConflictRows.Count > 0, "Show conflict", "Check details")
+            OutputFormatLabel.Visible = CreateButton.Enabled
+            LaTheme.SizeThreadRows(Grid, DialogHandlers.RunState.Threads)
+            EmptyStatePanel.Height = If(DialogHandlers.RunState.Threads.Count = 0, EmptyStateLabel.PreferredHeight + 24, Grid.Height)
+            Grid.Invalidate()
             ' Log and save only when the report text differs from the last logged one. Otherwise
             ' every refresh would append a duplicate entry.
-            CurrentName = ReportTextBox.Text
-            If CurrentName <> CurrentProfile Then
-                DialogHandlers.RunState.ReportBuilder.AppendLine("DIALOGSTATUS v0.20 | Spiel=" & Fmt(de.Value) & " mm | Durchgehend=" & dz.Checked.ToString() &
-                    " | Flaches Druckprofil zugelassen=" & du.Checked.ToString() & " | Vollprofil=" & dv.Checked.ToString() & vbCrLf & CurrentName)
-                SaveLog(DialogHandlers.RunState.SourcePath, DialogHandlers.RunState.ReportBuilder, "Einstellungen prüfen; OK aktiviert=" & ee.Enabled.ToString())
-                CurrentProfile = CurrentName
+            ReportText = ReportTextBox.Text
+            If ReportText <> LoggedReportText Then
+                DialogHandlers.RunState.ReportBuilder.AppendLine("DIALOGSTATUS v0.20 | Spiel=" & Fmt(ClearanceInput.Value) & " mm | Durchgehend=" & ExtendFullSwitch.Checked.ToString() &
+                    " | Flaches Druckprofil zugelassen=" & ShallowSwitch.Checked.ToString() & " | Vollprofil=" & FullProfileSwitch.Checked.ToString() & vbCrLf & ReportText)
+                SaveLog(DialogHandlers.RunState.SourcePath, DialogHandlers.RunState.ReportBuilder, "Einstellungen prüfen; OK aktiviert=" & CreateButton.Enabled.ToString())
+                LoggedReportText = ReportText
             End If
         End Sub
         ''' <summary>
-        ''' All four option handlers do nothing of their own; they only invoke CloseAction.
+        ''' All four option handlers do nothing of their own; they only invoke CheckAction.
         ''' </summary>
         Friend Sub OnBoreOptionChanged(sender As Object, e As EventArgs)
-            CloseAction.Invoke()
+            CheckAction.Invoke()
         End Sub
         Friend Sub OnThroughOptionChanged(sender As Object, e As EventArgs)
-            CloseAction.Invoke()
+            CheckAction.Invoke()
         End Sub
         Friend Sub OnFlatOptionChanged(sender As Object, e As EventArgs)
-            CloseAction.Invoke()
+            CheckAction.Invoke()
         End Sub
         Friend Sub OnFullProfileChanged(sender As Object, e As EventArgs)
-            CloseAction.Invoke()
+            CheckAction.Invoke()
         End Sub
         Friend Sub CommitCheckboxEdit(sender As Object, e As EventArgs)
             ' A DataGridView checkbox edit stays dirty until the cell loses focus. Committing
             ' right away makes column 0 hold the new value at once.
-            If db.IsCurrentCellDirty AndAlso
-            Not db.CurrentCell Is Nothing AndAlso db.CurrentCell.ColumnIndex = 0 Then db.CommitEdit(DataGridViewDataErrorContexts.Commit)
+            If Grid.IsCurrentCellDirty AndAlso
+            Not Grid.CurrentCell Is Nothing AndAlso Grid.CurrentCell.ColumnIndex = 0 Then Grid.CommitEdit(DataGridViewDataErrorContexts.Commit)
         End Sub
         Friend Sub HandleCellContentClick(sender As Object, e As DataGridViewCellEventArgs)
             ' Skip the header row (-1), grid rows without a matching ThreadSpec, and every column
             ' except the checkbox.
-            If e.RowIndex < 0 OrElse e.RowIndex >= DialogHandlers.RunState.cr.Count OrElse e.ColumnIndex <> 0 Then Exit Sub
-            DialogHandlers.RunState.cr(e.RowIndex).SelectedForConversion = CBool(db.Rows(e.RowIndex).Cells(0).Value)
+            If e.RowIndex < 0 OrElse e.RowIndex >= DialogHandlers.RunState.Threads.Count OrElse e.ColumnIndex <> 0 Then Exit Sub
+            DialogHandlers.RunState.Threads(e.RowIndex).SelectedForConversion = CBool(Grid.Rows(e.RowIndex).Cells(0).Value)
             ' Bulk selection sets IsBusy so this runs once at the end instead of once per row.
-            If Not IsBusy Then CloseAction.Invoke()
+            If Not IsBusy Then CheckAction.Invoke()
         End Sub
         Friend Sub SetAllSelection(value As Boolean)
             ' The Try/Finally resets IsBusy even if a row update throws, which keeps later clicks
@@ -184,16 +184,17 @@ Partial Module ThreadEngine
             Try
                 ' End any pending cell edit first so it cannot overwrite the bulk value
                 ' afterwards.
-                db.EndEdit()
-                ' This assumes the grid has at least cr.Count rows, kept in the same order as cr.
-                For i As Integer = 0 To DialogHandlers.RunState.cr.Count - 1
-                    DialogHandlers.RunState.cr(i).SelectedForConversion = value
-                    db.Rows(i).Cells(0).Value = value
+                Grid.EndEdit()
+                ' This assumes the grid has at least Threads.Count rows, kept in the same order as
+                ' Threads.
+                For i As Integer = 0 To DialogHandlers.RunState.Threads.Count - 1
+                    DialogHandlers.RunState.Threads(i).SelectedForConversion = value
+                    Grid.Rows(i).Cells(0).Value = value
                 Next
             Finally
                 IsBusy = False
             End Try
-            CloseAction.Invoke()
+            CheckAction.Invoke()
         End Sub
         Friend Sub SelectAllThreads(sender As Object, e As EventArgs)
             ToggleAction.Invoke(True)
@@ -204,98 +205,98 @@ Partial Module ThreadEngine
         Friend Sub SelectFullyMappedThreads(sender As Object, e As EventArgs)
             IsBusy = True
             Try
-                db.EndEdit()
-                For i As Integer = 0 To DialogHandlers.RunState.cr.Count - 1
-                    Dim mapped As Boolean = MappingComplete(DialogHandlers.RunState.cr(i))
-                    DialogHandlers.RunState.cr(i).SelectedForConversion = mapped
-                    db.Rows(i).Cells(0).Value = mapped
+                Grid.EndEdit()
+                For i As Integer = 0 To DialogHandlers.RunState.Threads.Count - 1
+                    Dim mapped As Boolean = MappingComplete(DialogHandlers.RunState.Threads(i))
+                    DialogHandlers.RunState.Threads(i).SelectedForConversion = mapped
+                    Grid.Rows(i).Cells(0).Value = mapped
                     ' Each row's decision is logged so the diagnosis shows why a location was
                     ' deselected.
                     DialogHandlers.RunState.ReportBuilder.AppendLine(
-                        "AUSWAHL ZUGEORDNET " & DialogHandlers.RunState.cr(i).Name & " | " &
+                        "AUSWAHL ZUGEORDNET " & DialogHandlers.RunState.Threads(i).Name & " | " &
                         If(mapped, "Generate", "Deselected; mapping incomplete"))
                 Next
             Finally
                 IsBusy = False
             End Try
-            CloseAction.Invoke()
+            CheckAction.Invoke()
         End Sub
         Friend Sub HandleRowChanged(sender As Object, e As EventArgs)
             ' Moving to another row collapses an open detail panel that belongs to a different
             ' row.
-            If Not db.CurrentRow Is Nothing AndAlso DetailsPanel.Visible AndAlso
-            db.CurrentRow.Index <> SelectedIndex Then
-                SelectedIndex = -1
+            If Not Grid.CurrentRow Is Nothing AndAlso DetailsPanel.Visible AndAlso
+            Grid.CurrentRow.Index <> DetailsRow Then
+                DetailsRow = -1
                 ApplyAction.Invoke()
             End If
             RefreshAction.Invoke()
         End Sub
         Friend Sub ToggleDetailRow(index As Integer)
             ' Choosing the row that is already expanded collapses it (-1).
-            SelectedIndex = If(SelectedIndex = index, -1, index)
+            DetailsRow = If(DetailsRow = index, -1, index)
             ApplyAction.Invoke()
             RefreshAction.Invoke()
         End Sub
         Friend Sub CycleConflicts(sender As Object, e As EventArgs)
             ' With no conflicts, the same button opens the details dialog, which matches its
             ' "Check details" caption.
-            If PendingRows.Count = 0 Then
+            If ConflictRows.Count = 0 Then
                 ResultDialog("Check details", "", ReportTextBox.Text, DialogHandlers.RunState.ReportBuilder, DialogHandlers.Owner, "", "", 0)
                 Exit Sub
             End If
 
             ' Step to the next conflict and wrap around; with 3 conflicts, index 2 moves to 0. Mod
             ' also clamps an index left over from a longer list.
-            ActiveIndex = (ActiveIndex + 1) Mod PendingRows.Count
-            Dim row As Integer = PendingRows(ActiveIndex)
+            ConflictIndex = (ConflictIndex + 1) Mod ConflictRows.Count
+            Dim row As Integer = ConflictRows(ConflictIndex)
 
-            db.CurrentCell = db.Rows(row).Cells("c2")
-            db.FirstDisplayedScrollingRowIndex = row
-            SelectedIndex = row
+            Grid.CurrentCell = Grid.Rows(row).Cells("c2")
+            Grid.FirstDisplayedScrollingRowIndex = row
+            DetailsRow = row
             ApplyAction.Invoke()
             RefreshAction.Invoke()
-            ToolbarPanel.ScrollControlIntoView(EmptyStatePanel)
+            ScrollPanel.ScrollControlIntoView(EmptyStatePanel)
         End Sub
         Friend Sub HandleCellClick(sender As Object, e As DataGridViewCellEventArgs)
-            If e.RowIndex < 0 OrElse e.RowIndex >= DialogHandlers.RunState.cr.Count Then Exit Sub
+            If e.RowIndex < 0 OrElse e.RowIndex >= DialogHandlers.RunState.Threads.Count Then Exit Sub
             If e.ColumnIndex = 0 Then
-                db.Rows(e.RowIndex).Cells(0).Value =
-                Not CBool(db.Rows(e.RowIndex).Cells(0).Value)
-            ElseIf db.Columns(e.ColumnIndex).Name = "DetailAktion" Then
-                SelectAction.Invoke(e.RowIndex)
+                Grid.Rows(e.RowIndex).Cells(0).Value =
+                Not CBool(Grid.Rows(e.RowIndex).Cells(0).Value)
+            ElseIf Grid.Columns(e.ColumnIndex).Name = "DetailAktion" Then
+                ToggleDetailsAction.Invoke(e.RowIndex)
             End If
         End Sub
         Friend Sub HandleKeyDown(sender As Object, e As KeyEventArgs)
-            If db.CurrentCell Is Nothing Then Exit Sub
-            Dim index As Integer = db.CurrentCell.RowIndex
-            If index < 0 OrElse index >= DialogHandlers.RunState.cr.Count Then Exit Sub
+            If Grid.CurrentCell Is Nothing Then Exit Sub
+            Dim index As Integer = Grid.CurrentCell.RowIndex
+            If index < 0 OrElse index >= DialogHandlers.RunState.Threads.Count Then Exit Sub
             ' Space on the checkbox is toggled here and the key is suppressed, so the grid's own
             ' checkbox handling does not toggle it a second time.
-            If e.KeyCode = Keys.Space AndAlso db.CurrentCell.ColumnIndex = 0 Then
+            If e.KeyCode = Keys.Space AndAlso Grid.CurrentCell.ColumnIndex = 0 Then
                 e.Handled = True
                 e.SuppressKeyPress = True
-                db.Rows(index).Cells(0).Value =
-                Not CBool(db.Rows(index).Cells(0).Value)
+                Grid.Rows(index).Cells(0).Value =
+                Not CBool(Grid.Rows(index).Cells(0).Value)
             ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = Keys.Space Then
-                If db.CurrentCell.OwningColumn.Name = "DetailAktion" Then
+                If Grid.CurrentCell.OwningColumn.Name = "DetailAktion" Then
                     e.Handled = True
                     e.SuppressKeyPress = True
-                    SelectAction.Invoke(index)
+                    ToggleDetailsAction.Invoke(index)
                 End If
             End If
         End Sub
         Friend Sub ClearCurrentRowCheck(sender As Object, e As EventArgs)
-            If Not db.CurrentRow Is Nothing Then db.CurrentRow.Cells(0).Value = False
+            If Not Grid.CurrentRow Is Nothing Then Grid.CurrentRow.Cells(0).Value = False
         End Sub
         Friend Sub AcceptCurrentThread(sender As Object, e As EventArgs)
-            If Not db.CurrentRow Is Nothing Then
+            If Not Grid.CurrentRow Is Nothing Then
                 ' The chosen row index is stored before closing so the caller knows which thread
                 ' to continue with.
-                DialogHandlers.RunState.Progress = db.CurrentRow.Index
-                ' This uses the same condition as dr.Enabled: the row must be selected and
+                DialogHandlers.RunState.ChosenRow = Grid.CurrentRow.Index
+                ' This uses the same condition as MapButton.Enabled: the row must be selected and
                 ' supported.
-                If DialogHandlers.RunState.cr(DialogHandlers.RunState.Progress).SelectedForConversion AndAlso
-                DialogHandlers.RunState.cr(DialogHandlers.RunState.Progress).Supported Then
+                If DialogHandlers.RunState.Threads(DialogHandlers.RunState.ChosenRow).SelectedForConversion AndAlso
+                DialogHandlers.RunState.Threads(DialogHandlers.RunState.ChosenRow).Supported Then
                     DialogHandlers.RunState.ResultCode = 2
                     DialogHandlers.Owner.DialogResult = DialogResult.Retry
                     DialogHandlers.Owner.Close()
@@ -303,11 +304,11 @@ Partial Module ThreadEngine
             End If
         End Sub
         Friend Sub ConfirmClicked(sender As Object, e As EventArgs)
-            ' Commit the last edit and re-evaluate before reading ee.Enabled, so the decision
-            ' reflects what is on screen.
-            db.EndEdit()
-            CloseAction.Invoke()
-            If ee.Enabled Then
+            ' Commit the last edit and re-evaluate before reading CreateButton.Enabled, so the
+            ' decision reflects what is on screen.
+            Grid.EndEdit()
+            CheckAction.Invoke()
+            If CreateButton.Enabled Then
                 ' This is result code 4, while ContinueClicked sets 1. Both close with OK, so
                 ' callers tell them apart by ResultCode.
                 DialogHandlers.RunState.ResultCode = 4
@@ -316,9 +317,9 @@ Partial Module ThreadEngine
             End If
         End Sub
         Friend Sub ContinueClicked(sender As Object, e As EventArgs)
-            db.EndEdit()
-            CloseAction.Invoke()
-            If ee.Enabled Then
+            Grid.EndEdit()
+            CheckAction.Invoke()
+            If CreateButton.Enabled Then
                 DialogHandlers.RunState.ResultCode = 1
                 DialogHandlers.Owner.DialogResult = DialogResult.OK
                 DialogHandlers.Owner.Close()
@@ -336,9 +337,9 @@ Partial Module ThreadEngine
                         EnsureOutputRoot(dialog.SelectedPath)
                         DialogHandlers.RunState.OutputPath = dialog.SelectedPath
                         SaveOutputRoot(DialogHandlers.RunState.OutputPath)
-                        InputBox.Text = LaTheme.FolderLabel(DialogHandlers.RunState.OutputPath)
-                        InputBox.AccessibleDescription = DialogHandlers.RunState.OutputPath
-                        CloseAction.Invoke()
+                        OutputFolderBox.Text = LaTheme.FolderLabel(DialogHandlers.RunState.OutputPath)
+                        OutputFolderBox.AccessibleDescription = DialogHandlers.RunState.OutputPath
+                        CheckAction.Invoke()
                     Catch ex2 As Exception
                         LaMessageBox.Show(DialogHandlers.Owner, ex2.Message, "Output folder", MessageBoxButtons.OK,
                                      MessageBoxIcon.Warning)
@@ -350,14 +351,14 @@ Partial Module ThreadEngine
             ' The current settings are appended after the accumulated log, so the copy reflects
             ' the state at click time.
             CopyDiagnostic(
-            DialogHandlers.RunState.ReportBuilder.ToString() & vbCrLf & "DIALOGSTATUS v0.20" & vbCrLf & CurrentName &
-            vbCrLf & "Vollprofil=" & dv.Checked.ToString() &
-            "; Flaches Druckprofil zugelassen=" & du.Checked.ToString() &
-            "; Durchgehend=" & dz.Checked.ToString() & "; Spiel=" & Fmt(de.Value) & " mm", DialogHandlers.Owner)
+            DialogHandlers.RunState.ReportBuilder.ToString() & vbCrLf & "DIALOGSTATUS v0.20" & vbCrLf & ReportText &
+            vbCrLf & "Vollprofil=" & FullProfileSwitch.Checked.ToString() &
+            "; Flaches Druckprofil zugelassen=" & ShallowSwitch.Checked.ToString() &
+            "; Durchgehend=" & ExtendFullSwitch.Checked.ToString() & "; Spiel=" & Fmt(ClearanceInput.Value) & " mm", DialogHandlers.Owner)
         End Sub
         Friend Sub CreateSupportDraft(sender As Object, e As EventArgs)
             Try
-                OpenDiagnosticDraft(BuildSafeDiagnostic(DialogHandlers.RunState.InventorApp, DialogHandlers.RunState.cr, ee.Enabled, dz.Checked, dv.Checked, du.Checked, de.Value))
+                OpenDiagnosticDraft(BuildSafeDiagnostic(DialogHandlers.RunState.InventorApp, DialogHandlers.RunState.Threads, CreateButton.Enabled, ExtendFullSwitch.Checked, FullProfileSwitch.Checked, ShallowSwitch.Checked, ClearanceInput.Value))
                 LaMessageBox.Show(DialogHandlers.Owner, "A support draft was opened." & vbCrLf &
                               "The redacted diagnosis is attached." & vbCrLf & vbCrLf &
                               "Nothing has been sent yet.", "Diagnosis ready", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -369,10 +370,10 @@ Partial Module ThreadEngine
 
 
     Partial Friend NotInheritable Class BoreFitFilter
-        Public gf As ThreadSpec
+        Public Spec As ThreadSpec
 
         Private Function FitsBore(run As CylinderRun) As Boolean
-            Return DiameterFits(gf, run.Radius, False)
+            Return DiameterFits(Spec, run.Radius, False)
         End Function
     End Class
 

@@ -8,12 +8,11 @@ Partial Public Module ThreadEngine
         Public OutputPath As String
         Public PartDoc As Inventor.PartDocument
         Public SourcePath As String
-        Public Progress As Integer
+        Public ChosenRow As Integer
         Public ResultCode As Integer
         Public Threads As List(Of ThreadSpec)
         Public Flag As Boolean
-        Public cr As List(Of ThreadSpec)
-        Public ct As List(Of CylinderRun)
+        Public BodyRuns As List(Of CylinderRun)
 
         ''' <summary>
         ''' This is a shallow copy: ReportLines, ReportBuilder and Threads are shared with other,
@@ -29,7 +28,7 @@ Partial Public Module ThreadEngine
                 OutputPath = other.OutputPath
                 PartDoc = other.PartDoc
                 SourcePath = other.SourcePath
-                Progress = other.Progress
+                ChosenRow = other.ChosenRow
                 ResultCode = other.ResultCode
             End If
         End Sub
@@ -39,7 +38,7 @@ Partial Public Module ThreadEngine
         End Sub
     End Class
 
-    Partial Friend NotInheritable Class DialogContext2
+    Partial Friend NotInheritable Class SetupDialogContext
         Public Owner As Form
         Public RunState As ConversionView
         Public PrimaryMenu As ContextMenuStrip
@@ -70,27 +69,27 @@ Partial Public Module ThreadEngine
         Public DescriptionLabel As Label
         Public ActionsPanel As FlowLayoutPanel
         Public ReportTextBox As TextBox
-        Public SelectedIndex As Integer
+        Public DetailsRow As Integer
         Public DetailsPanel As Panel
         Public DetailsText As TextBox
         Public ConvertPanel As FlowLayoutPanel
         Public HintLabel As Label
-        Public SettingsMenuItem As ToolStripMenuItem
+        Public SelectMappedMenuItem As ToolStripMenuItem
         Public StatusLabel As Label
-        Public PendingRows As List(Of Integer)
+        Public ConflictRows As List(Of Integer)
         Public RefreshAction As System.Action
         Public ApplyAction As System.Action
-        Public InputBox As TextBox
-        Public MessageLabel2 As Label
-        Public CurrentName As String
-        Public CurrentProfile As String
-        Public CloseAction As System.Action
+        Public OutputFolderBox As TextBox
+        Public OutputFormatLabel As Label
+        Public ReportText As String
+        Public LoggedReportText As String
+        Public CheckAction As System.Action
         Public IsBusy As Boolean
         Public ToggleAction As System.Action(Of Boolean)
-        Public ActiveIndex As Integer
-        Public ToolbarPanel As Panel
-        Public SelectAction As System.Action(Of Integer)
-        Public DialogHandlers As DialogContext2
+        Public ConflictIndex As Integer
+        Public ScrollPanel As Panel
+        Public ToggleDetailsAction As System.Action(Of Integer)
+        Public DialogHandlers As SetupDialogContext
         Public MenuButton As Button
         Public Grid As DataGridView
         Public ClearanceInput As NumericUpDown
@@ -100,12 +99,10 @@ Partial Public Module ThreadEngine
         Public MappingButton As Button
         Public ExtraButton1, ExtraButton2, ExtraButton3, ExtraButton4 As Button
         Public ExtraButton5, ExtraButton6, ExtraButton7, ExtraButton8 As Button
-        Public db As DataGridView
-        Public de As NumericUpDown
-        Public dg As Control
-        Public dr, dx, dy, ed, ee As Button
-        Public du, dv, dz As CheckBox
-        Friend ei As LaNotice
+        Public ConversionOptions As Control
+        Public MapButton, ClearanceUp, ClearanceDown, PrintButton, CreateButton As Button
+        Public ShallowSwitch, FullProfileSwitch, ExtendFullSwitch As CheckBox
+        Friend ImportantNotices As LaNotice
 
         Public Sub New(other As DialogControls)
             If other IsNot Nothing Then
@@ -122,7 +119,7 @@ Partial Public Module ThreadEngine
                 ActionsPanel = other.ActionsPanel
                 SettingsButton = other.SettingsButton
                 ReportTextBox = other.ReportTextBox
-                SelectedIndex = other.SelectedIndex
+                DetailsRow = other.DetailsRow
                 DetailsPanel = other.DetailsPanel
                 DetailsText = other.DetailsText
                 SelectFaceButton = other.SelectFaceButton
@@ -134,24 +131,24 @@ Partial Public Module ThreadEngine
                 ExtraButton3 = other.ExtraButton3
                 ExtraButton4 = other.ExtraButton4
                 ExtraButton5 = other.ExtraButton5
-                SettingsMenuItem = other.SettingsMenuItem
+                SelectMappedMenuItem = other.SelectMappedMenuItem
                 StatusLabel = other.StatusLabel
-                PendingRows = other.PendingRows
+                ConflictRows = other.ConflictRows
                 ExtraButton6 = other.ExtraButton6
                 ExtraButton7 = other.ExtraButton7
                 RefreshAction = other.RefreshAction
                 ApplyAction = other.ApplyAction
-                InputBox = other.InputBox
+                OutputFolderBox = other.OutputFolderBox
                 ExtraButton8 = other.ExtraButton8
-                MessageLabel2 = other.MessageLabel2
-                CurrentName = other.CurrentName
-                CurrentProfile = other.CurrentProfile
-                CloseAction = other.CloseAction
+                OutputFormatLabel = other.OutputFormatLabel
+                ReportText = other.ReportText
+                LoggedReportText = other.LoggedReportText
+                CheckAction = other.CheckAction
                 IsBusy = other.IsBusy
                 ToggleAction = other.ToggleAction
-                ActiveIndex = other.ActiveIndex
-                ToolbarPanel = other.ToolbarPanel
-                SelectAction = other.SelectAction
+                ConflictIndex = other.ConflictIndex
+                ScrollPanel = other.ScrollPanel
+                ToggleDetailsAction = other.ToggleDetailsAction
             End If
         End Sub
 
@@ -160,7 +157,7 @@ Partial Public Module ThreadEngine
             DialogHandlers.PrimaryMenu.Show(MenuButton, New Point(0, MenuButton.Height))
         End Sub
 
-        Friend Sub PaintThreadCell2(sender As Object, e As DataGridViewCellPaintingEventArgs)
+        Friend Sub PaintGridCell(sender As Object, e As DataGridViewCellPaintingEventArgs)
             PaintThreadCell(Grid, DialogHandlers.RunState.Threads, e)
         End Sub
 
@@ -243,16 +240,16 @@ Partial Public Module ThreadEngine
 
         Friend Sub RefreshDetails()
             ' Every thread is expected to have a grid row at the same index. Only the row at
-            ' SelectedIndex shows "Close"; all others show "Details".
+            ' DetailsRow shows "Close"; all others show "Details".
             For rowIndex = 0 To DialogHandlers.RunState.Threads.Count - 1
-                Grid.Rows(rowIndex).Cells("DetailAktion").Value = If(rowIndex = SelectedIndex, "Close", "Details")
+                Grid.Rows(rowIndex).Cells("DetailAktion").Value = If(rowIndex = DetailsRow, "Close", "Details")
             Next
-            ' A SelectedIndex of -1 or past the thread list hides the panel, and DetailsText then
+            ' A DetailsRow of -1 or past the thread list hides the panel, and DetailsText then
             ' keeps its old text.
-            DetailsPanel.Visible = SelectedIndex >= 0 AndAlso SelectedIndex < DialogHandlers.RunState.Threads.Count
+            DetailsPanel.Visible = DetailsRow >= 0 AndAlso DetailsRow < DialogHandlers.RunState.Threads.Count
             If DetailsPanel.Visible Then
-                Dim spec = DialogHandlers.RunState.Threads(SelectedIndex)
-                Dim row = Grid.Rows(SelectedIndex)
+                Dim spec = DialogHandlers.RunState.Threads(DetailsRow)
+                Dim row = Grid.Rows(DetailsRow)
                 Dim sb As New System.Text.StringBuilder
                 sb.AppendLine(spec.Name & " | " & spec.Designation)
                 sb.AppendLine(If(spec.Internal, "Internal thread", "External thread") & " | " & If(spec.RightHand, "Right-hand thread", "Left-hand thread"))
@@ -283,7 +280,7 @@ Partial Public Module ThreadEngine
             ' Grid.CurrentRow.ErrorText from being read on a missing row. The panel shows for a
             ' selected thread whose mapping is incomplete, whose details are open, or whose row
             ' has an error.
-            ConvertPanel.Visible = spec IsNot Nothing AndAlso spec.SelectedForConversion AndAlso (Not MappingComplete(spec) OrElse SelectedIndex = Grid.CurrentRow.Index OrElse Grid.CurrentRow.ErrorText <> "")
+            ConvertPanel.Visible = spec IsNot Nothing AndAlso spec.SelectedForConversion AndAlso (Not MappingComplete(spec) OrElse DetailsRow = Grid.CurrentRow.Index OrElse Grid.CurrentRow.ErrorText <> "")
             SelectFaceButton.Visible = spec IsNot Nothing AndAlso spec.Supported
             ' The tooltip changes only when a thread is current, so with no selection the last one
             ' stays.

@@ -15,28 +15,28 @@ Partial Public Module ThreadEngine
 
     Partial Friend Class DetailsView
         Friend Target As String
-        Friend MessageLabel3 As Label
+        Friend MessageLabel As Label
         Friend DetailsLayout As TableLayoutPanel
         Friend DetailsBox As TextBox
         Friend SkipDetailsCheck As Boolean
         Friend OnLayoutChanged As Action
         Friend ShowErrorFirst As Boolean
         Friend Handlers As DialogClosure
-        Friend gs, gt, gx, gy As Button
+        Friend DetailsButton, CopyDetailsButton, ErrorFocusButton, DefaultFocusButton As Button
 
         Public Sub New(Optional ByVal other As DetailsView = Nothing)
             If other IsNot Nothing Then
                 Target = other.Target
-                MessageLabel3 = other.MessageLabel3
+                MessageLabel = other.MessageLabel
                 DetailsLayout = other.DetailsLayout
                 DetailsBox = other.DetailsBox
-                gs = other.gs
-                gt = other.gt
+                DetailsButton = other.DetailsButton
+                CopyDetailsButton = other.CopyDetailsButton
                 SkipDetailsCheck = other.SkipDetailsCheck
                 OnLayoutChanged = other.OnLayoutChanged
                 ShowErrorFirst = other.ShowErrorFirst
-                gx = other.gx
-                gy = other.gy
+                ErrorFocusButton = other.ErrorFocusButton
+                DefaultFocusButton = other.DefaultFocusButton
             End If
         End Sub
 
@@ -51,7 +51,7 @@ Partial Public Module ThreadEngine
         End Sub
 
         Friend Sub ResizeLabelAndForm()
-            MessageLabel3.MaximumSize = New Size(Math.Max(280, Handlers.Owner.ClientSize.Width - 52), 0)
+            MessageLabel.MaximumSize = New Size(Math.Max(280, Handlers.Owner.ClientSize.Width - 52), 0)
             ' The layout must be recalculated after the label's width changes, or the preferred
             ' height reflects the old wrapping.
             DetailsLayout.PerformLayout()
@@ -65,17 +65,17 @@ Partial Public Module ThreadEngine
             DetailsBox.Visible = Not DetailsBox.Visible
             ' A hidden details box is removed from the tab order.
             DetailsBox.TabStop = DetailsBox.Visible
-            gs.Text = If(DetailsBox.Visible, "Details for", "Details")
-            gt.Visible = DetailsBox.Visible OrElse (Not SkipDetailsCheck AndAlso Handlers.Report.Detail <> "Check details")
+            DetailsButton.Text = If(DetailsBox.Visible, "Details for", "Details")
+            CopyDetailsButton.Visible = DetailsBox.Visible OrElse (Not SkipDetailsCheck AndAlso Handlers.Report.Detail <> "Check details")
             OnLayoutChanged()
         End Sub
 
         Friend Sub OnDetailsFocusClick(ByVal sender As Object, ByVal e As EventArgs)
             OnLayoutChanged()
             If ShowErrorFirst Then
-                gx.Focus()
+                ErrorFocusButton.Focus()
             Else
-                gy.Focus()
+                DefaultFocusButton.Focus()
             End If
         End Sub
     End Class
@@ -83,9 +83,9 @@ Partial Public Module ThreadEngine
     Partial Friend Class DialogLayout
         Friend IconLayout As TableLayoutPanel
         Friend NominalDiameter As NumericUpDown
-        Friend Pitch2 As NumericUpDown
+        Friend Pitch As NumericUpDown
         Friend Offset As NumericUpDown
-        Friend Length2 As NumericUpDown
+        Friend Length As NumericUpDown
         Friend FaceLabel As Label
         Friend Culture As Globalization.CultureInfo
         Friend IsValid As Func(Of Boolean)
@@ -93,21 +93,21 @@ Partial Public Module ThreadEngine
         Friend ContentPanel As Panel
         Friend Context As DialogContext
         Friend ValidationHandler As EventHandler
-        Friend hl As Button
-        Private hn As LaNotice
+        Friend OkButton As Button
+        Private ValidationNotice As LaNotice
 
         Public Sub New(Optional ByVal other As DialogLayout = Nothing)
             If other IsNot Nothing Then
                 IconLayout = other.IconLayout
                 NominalDiameter = other.NominalDiameter
-                Pitch2 = other.Pitch2
+                Pitch = other.Pitch
                 Offset = other.Offset
-                Length2 = other.Length2
+                Length = other.Length
                 FaceLabel = other.FaceLabel
                 Culture = other.Culture
-                hl = other.hl
+                OkButton = other.OkButton
                 IsValid = other.IsValid
-                hn = other.hn
+                ValidationNotice = other.ValidationNotice
                 ChangedCallback = other.ChangedCallback
                 ContentPanel = other.ContentPanel
             End If
@@ -117,14 +117,14 @@ Partial Public Module ThreadEngine
             Dim iconSize = 36
             ' Centres the 36 px icon vertically with at least 4 px at the top. For example, a 60
             ' px row gives (60 - 36) \ 2 = 12.
-            LaTheme.ThreadIcon(e.Graphics, New Rectangle(12, Math.Max(4, (IconLayout.Height - iconSize) \ 2), 30, iconSize), Context.Face.hz.Internal, LaTheme.Ink)
+            LaTheme.ThreadIcon(e.Graphics, New Rectangle(12, Math.Max(4, (IconLayout.Height - iconSize) \ 2), 30, iconSize), Context.Face.Spec.Internal, LaTheme.Ink)
         End Sub
 
         Friend Function IsInputValid() As Boolean
             ' Lengths are divided by 10 because ThreadLengthFits works in centimetres, Inventor's
             ' internal length unit, while the inputs are in millimetres. The 0.0001 mm tolerance
             ' keeps a thread that ends exactly at the face end valid despite rounding.
-            Return NominalDiameter.Value > 0D AndAlso Pitch2.Value > 0D AndAlso Offset.Value + Length2.Value <= CDec(Context.Face.FaceLength) + 0.0001D AndAlso ThreadLengthFits(CDbl(Length2.Value) / 10.0, CDbl(Pitch2.Value) / 10.0)
+            Return NominalDiameter.Value > 0D AndAlso Pitch.Value > 0D AndAlso Offset.Value + Length.Value <= CDec(Context.Face.FaceLength) + 0.0001D AndAlso ThreadLengthFits(CDbl(Length.Value) / 10.0, CDbl(Pitch.Value) / 10.0)
         End Function
 
         ''' <summary>
@@ -140,21 +140,21 @@ Partial Public Module ThreadEngine
             Dim message = ""
             If NominalDiameter.Value <= 0D Then
                 message = "Enter a nominal diameter greater than 0 mm."
-            ElseIf Pitch2.Value <= 0D Then
+            ElseIf Pitch.Value <= 0D Then
                 message = "Enter a pitch greater than 0 mm."
-            ElseIf availableFromStart < Pitch2.Value - 0.0001D Then
+            ElseIf availableFromStart < Pitch.Value - 0.0001D Then
                 message = "The offset leaves less than one pitch. Reduce the offset or choose 'Use full length'."
-            ElseIf Not ThreadLengthFits(CDbl(Length2.Value) / 10.0, CDbl(Pitch2.Value) / 10.0) Then
-                message = "Thread length must be at least " & Pitch2.Value.ToString("0.###", Culture) & " mm (one pitch)."
-            ElseIf Offset.Value + Length2.Value > CDec(Context.Face.FaceLength) + 0.0001D Then
+            ElseIf Not ThreadLengthFits(CDbl(Length.Value) / 10.0, CDbl(Pitch.Value) / 10.0) Then
+                message = "Thread length must be at least " & Pitch.Value.ToString("0.###", Culture) & " mm (one pitch)."
+            ElseIf Offset.Value + Length.Value > CDec(Context.Face.FaceLength) + 0.0001D Then
                 message = "The thread extends beyond the face. The maximum length from this start position is " & availableFromStart.ToString("0.###", Culture) & " mm. Reduce the length or reset the offset."
             End If
 
             ' The message panel is shown only while OK is disabled, so a message set here stays
             ' hidden if IsValid still passes.
-            hl.Enabled = IsValid()
-            hn.Message = message
-            hn.Visible = Not hl.Enabled
+            OkButton.Enabled = IsValid()
+            ValidationNotice.Message = message
+            ValidationNotice.Visible = Not OkButton.Enabled
         End Sub
 
         Friend Sub OnValueChanged(ByVal sender As Object, ByVal e As EventArgs)
@@ -168,7 +168,7 @@ Partial Public Module ThreadEngine
             ' The offset is zeroed before the length is set so that offset plus length never
             ' exceeds the face length.
             Offset.Value = 0D
-            Length2.Value = CDec(Context.Face.FaceLength)
+            Length.Value = CDec(Context.Face.FaceLength)
             ChangedCallback()
         End Sub
 
@@ -179,7 +179,7 @@ Partial Public Module ThreadEngine
             ChangedCallback()
             ' When the input is invalid the dialog stays open and the refreshed message explains
             ' why.
-            If hl.Enabled Then
+            If OkButton.Enabled Then
                 Context.Dialog.DialogResult = DialogResult.OK
                 Context.Dialog.Close()
             End If
@@ -194,11 +194,11 @@ Partial Public Module ThreadEngine
 
     Partial Friend Class FaceInfo
         Friend FaceLength As Double
-        Friend hz As ThreadSpec
+        Friend Spec As ThreadSpec
 
         Public Sub New(Optional ByVal other As FaceInfo = Nothing)
             If other IsNot Nothing Then
-                hz = other.hz
+                Spec = other.Spec
                 FaceLength = other.FaceLength
             End If
         End Sub
@@ -220,16 +220,16 @@ Partial Public Module ThreadEngine
     End Class
 
     Partial Friend Class JobCapture
-        Friend ie As ThreadJob
+        Friend Job As ThreadJob
 
         Public Sub New(Optional ByVal other As JobCapture = Nothing)
             If other IsNot Nothing Then
-                ie = other.ie
+                Job = other.Job
             End If
         End Sub
 
         Private Function MatchesJob(ByVal oldJob As ThreadJob) As Boolean
-            Return SameCapturedJob(oldJob, ie)
+            Return SameCapturedJob(oldJob, Job)
         End Function
     End Class
 End Module

@@ -293,11 +293,11 @@ Partial Public Module ThreadEngine
             Next
 
             Dim NominalDiameter As New LaDecimalInput
-            Dim Pitch2 As New LaDecimalInput
+            Dim Pitch As New LaDecimalInput
             Dim Offset As New LaDecimalInput
-            Dim Length2 As New LaDecimalInput
+            Dim Length As New LaDecimalInput
             Dim stationInput As New LaDecimalInput
-            Dim inputs As Windows.Forms.NumericUpDown() = {NominalDiameter, Pitch2, Offset, Length2,
+            Dim inputs As Windows.Forms.NumericUpDown() = {NominalDiameter, Pitch, Offset, Length,
                                                            stationInput}
             Dim labels As String() = {"Nominal diameter (mm)", "Pitch (mm)", "Offset from selected start edge (mm)",
                                       "Thread length (mm)", "Number of thread locations"}
@@ -326,22 +326,22 @@ Partial Public Module ThreadEngine
             NominalDiameter.Maximum = CDec(Math.Max(1000, spec.DiameterMM))
             NominalDiameter.Increment = 0.1D
             NominalDiameter.Value = CDec(Math.Max(0, spec.DiameterMM))
-            Pitch2.Minimum = 0
-            Pitch2.Maximum = CDec(Math.Max(100, spec.PitchMM))
-            Pitch2.Increment = 0.1D
-            Pitch2.Value = CDec(Math.Max(0, spec.PitchMM))
+            Pitch.Minimum = 0
+            Pitch.Maximum = CDec(Math.Max(100, spec.PitchMM))
+            Pitch.Increment = 0.1D
+            Pitch.Value = CDec(Math.Max(0, spec.PitchMM))
             NominalDiameter.Enabled = spec.ManualSpec
-            Pitch2.Enabled = spec.ManualSpec
+            Pitch.Enabled = spec.ManualSpec
 
             Offset.Minimum = 0
             Offset.Maximum = CDec(availableMM)
             Offset.Increment = 0.5D
             ' The incoming offset and length are clamped to 0..availableMM for the same reason.
             Offset.Value = CDec(Math.Max(0, Math.Min(offsetMM, availableMM)))
-            Length2.Minimum = 0
-            Length2.Maximum = CDec(availableMM)
-            Length2.Increment = 0.5D
-            Length2.Value = CDec(Math.Max(0, Math.Min(lengthMM, availableMM)))
+            Length.Minimum = 0
+            Length.Maximum = CDec(availableMM)
+            Length.Increment = 0.5D
+            Length.Value = CDec(Math.Max(0, Math.Min(lengthMM, availableMM)))
             stationInput.Minimum = 1
             ' Same reason as above. The station count is whole-numbered, overriding the three
             ' decimals set in the loop.
@@ -396,20 +396,20 @@ Partial Public Module ThreadEngine
             Const limitTolerance As Double = 0.00003
             Dim IsValid As Func(Of Boolean) =
                 Function() As Boolean
-                    Dim ready As Boolean = NominalDiameter.Value > 0 AndAlso Pitch2.Value > 0
+                    Dim ready As Boolean = NominalDiameter.Value > 0 AndAlso Pitch.Value > 0
                     ' Values are converted from mm to cm here, matching the units of job.Length
                     ' and job.Pitch in the caller.
-                    Return ready AndAlso Length2.Value > 0 AndAlso
-                        Offset.Value + Length2.Value <= availableMM + limitTolerance AndAlso
-                        ThreadLengthFits(CDbl(Length2.Value) / 10, CDbl(Pitch2.Value) / 10)
+                    Return ready AndAlso Length.Value > 0 AndAlso
+                        Offset.Value + Length.Value <= availableMM + limitTolerance AndAlso
+                        ThreadLengthFits(CDbl(Length.Value) / 10, CDbl(Pitch.Value) / 10)
                 End Function
             Dim ChangedCallback As Action =
                 Sub()
                     ' Length may use only what remains after the offset. Lowering a NumericUpDown
                     ' Maximum below its Value clamps the Value, which keeps offset + length within
                     ' availableMM. Max(0, …) keeps Maximum from dropping below Minimum.
-                    Length2.Maximum = CDec(Math.Max(0, availableMM - CDbl(Offset.Value)))
-                    Dim ready As Boolean = NominalDiameter.Value > 0 AndAlso Pitch2.Value > 0
+                    Length.Maximum = CDec(Math.Max(0, availableMM - CDbl(Offset.Value)))
+                    Dim ready As Boolean = NominalDiameter.Value > 0 AndAlso Pitch.Value > 0
                     commit.Enabled = IsValid()
                     If Not ready Then
                         FaceLabel.Text = "Enter the nominal diameter and pitch; a pitch is greater than zero and is measured in mm."
@@ -426,7 +426,7 @@ Partial Public Module ThreadEngine
             Next
             AddHandler fullLength.Click, Sub()
                                              Offset.Value = 0D
-                                             Length2.Value = CDec(availableMM)
+                                             Length.Value = CDec(availableMM)
                                              ChangedCallback()
                                          End Sub
             AddHandler commit.Click,
@@ -451,12 +451,12 @@ Partial Public Module ThreadEngine
             ' The ByRef results are written only on OK. On cancel the caller's values stay
             ' unchanged. The controls are read before Using disposes the form.
             offsetMM = CDbl(Offset.Value)
-            lengthMM = CDbl(Length2.Value)
+            lengthMM = CDbl(Length.Value)
             confirmedCount = CInt(stationInput.Value)
             ' Catalog mapping never changes diameter, pitch, hand or kind.
             If spec.ManualSpec Then
                 spec.DiameterMM = CDbl(NominalDiameter.Value)
-                spec.PitchMM = CDbl(Pitch2.Value)
+                spec.PitchMM = CDbl(Pitch.Value)
                 spec.Internal = internalKind.Checked
                 spec.RightHand = rightHand.Checked
             End If

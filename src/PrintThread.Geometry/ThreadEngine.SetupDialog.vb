@@ -13,9 +13,9 @@ Partial Public Module ThreadEngine
     ' The folder shown at first. Choose folder changes the check's copy (RunState.OutputPath),
     ' which is written back to outputRoot on close.
     Dim OutputPath As String = outputRoot
-    Dim threadFaces = CylinderRuns(doc.ComponentDefinition.SurfaceBodies(1).Faces, Nothing, "Preview")
+    Dim bodyRuns = CylinderRuns(doc.ComponentDefinition.SurfaceBodies(1).Faces, Nothing, "Preview")
     ' -1 means no row yet. It is clamped to a valid index whenever rows exist.
-    Dim Progress As Integer = -1
+    Dim ChosenRow As Integer = -1
     Dim ResultCode As Integer = 0
     Dim form As New Form
     ' Controls are read after ShowDialog returns. The modal form is only hidden at that point
@@ -41,7 +41,7 @@ Partial Public Module ThreadEngine
                                      LaTheme.FitToScreen(form)
                                    End Sub
 
-            Dim ToolbarPanel As New Panel With {.Dock = DockStyle.Fill, .AutoScroll = True}
+            Dim ScrollPanel As New Panel With {.Dock = DockStyle.Fill, .AutoScroll = True}
             ' Docked to the top and auto-sized inside the scrolling panel, so the content grows
             ' downward and scrolls when it exceeds the window.
             Dim main As New TableLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink, .Padding = New Padding(28, 14, 28, 10), .ColumnCount = 1}
@@ -50,7 +50,7 @@ Partial Public Module ThreadEngine
             For rowIndex As Integer = 0 To 10
               main.RowStyles.Add(New RowStyle(SizeType.AutoSize))
             Next rowIndex
-            ToolbarPanel.Controls.Add(main)
+            ScrollPanel.Controls.Add(main)
 
             Dim header As New LaHeader With {.Margin = New Padding(0, 0, 0, 10)}
             ' Strips the print-copy prefix so the header names the original part even when a
@@ -81,14 +81,14 @@ Partial Public Module ThreadEngine
             addThread.Width = 244
             Dim selectThread As LaButton = LaTheme.Button("Selection", False, "selection")
             selectThread.Width = 150
-            Dim printDialog As LaButton = LaTheme.Button("3D print", False, "printer")
-            printDialog.Width = 150
-            actions.Controls.AddRange(New Control() {addThread, selectThread, printDialog})
+            Dim printButton As LaButton = LaTheme.Button("3D print", False, "printer")
+            printButton.Width = 150
+            actions.Controls.AddRange(New Control() {addThread, selectThread, printButton})
             selectionBar.Controls.Add(actions, 1, 0)
             Dim menuSelectAll As New ToolStripMenuItem("Select all")
             Dim menuClear As New ToolStripMenuItem("Clear selection")
-            Dim SettingsMenuItem As New ToolStripMenuItem("Select fully mapped threads")
-            PrimaryMenu.Items.AddRange(New ToolStripItem() {menuSelectAll, menuClear, SettingsMenuItem})
+            Dim SelectMappedMenuItem As New ToolStripMenuItem("Select fully mapped threads")
+            PrimaryMenu.Items.AddRange(New ToolStripItem() {menuSelectAll, menuClear, SelectMappedMenuItem})
             PrimaryMenu.Font = form.Font
             AddHandler selectThread.Click, Sub()
                                              PrimaryMenu.Show(selectThread, New Point(0, selectThread.Height + 4))
@@ -161,13 +161,13 @@ Partial Public Module ThreadEngine
             grid.Columns("c6").FillWeight = 24
             grid.Columns("c6").MinimumWidth = 174
             grid.Columns("c5").HeaderText = "Length"
-            Dim hiddenDetails As New DataGridViewTextBoxColumn
-            hiddenDetails.Name = "RadialeTiefe"
-            hiddenDetails.HeaderText = "Radial depth (mm)"
-            hiddenDetails.ReadOnly = True
-            hiddenDetails.Visible = False
-            hiddenDetails.SortMode = DataGridViewColumnSortMode.NotSortable
-            grid.Columns.Add(hiddenDetails)
+            Dim radialDepthColumn As New DataGridViewTextBoxColumn
+            radialDepthColumn.Name = "RadialeTiefe"
+            radialDepthColumn.HeaderText = "Radial depth (mm)"
+            radialDepthColumn.ReadOnly = True
+            radialDepthColumn.Visible = False
+            radialDepthColumn.SortMode = DataGridViewColumnSortMode.NotSortable
+            grid.Columns.Add(radialDepthColumn)
             Dim detailColumn As New DataGridViewButtonColumn
             detailColumn.Name = "DetailAktion"
             detailColumn.HeaderText = ""
@@ -182,11 +182,11 @@ Partial Public Module ThreadEngine
             grid.Columns.Add(detailColumn)
             For Each rowSpec As ThreadSpec In specs
               Dim values As New List(Of String)
-              For Each runIndex As ThreadJob In rowSpec.Jobs
+              For Each job As ThreadJob In rowSpec.Jobs
                 ' Inventor API lengths are in centimetres, so multiplying by 10 gives
                 ' millimetres. For example, a job length of 1.25 gives 12.5.
-                values.Add(Fmt(runIndex.Length * 10.0))
-              Next runIndex
+                values.Add(Fmt(job.Length * 10.0))
+              Next job
               ' A complete mapping wins over everything else. Only incomplete rows are split
               ' into "Map face" (supported) and "Unsupported".
               Dim statusText As String = If(MappingComplete(rowSpec), "Ready", If(rowSpec.Supported, "Map face", "Unsupported"))
@@ -234,7 +234,7 @@ Partial Public Module ThreadEngine
             Dim DetailsText As New TextBox With {.Dock = DockStyle.Fill, .Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Vertical, .BackColor = LaTheme.Soft, .BorderStyle = BorderStyle.FixedSingle, .TabStop = True, .AccessibleName = "Thread details"}
             DetailsPanel.Controls.Add(DetailsText)
             ' Row whose details are open, or -1 when the panel is hidden.
-            Dim SelectedIndex As Integer = -1
+            Dim DetailsRow As Integer = -1
             Dim ConvertPanel As New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True, .WrapContents = False}
             Dim mapButton As LaButton = LaTheme.Button("Map face …", False, "arrow")
             mapButton.Dark = True
@@ -315,29 +315,29 @@ Partial Public Module ThreadEngine
             showOptions.Margin = New Padding(0)
             showOptions.Anchor = AnchorStyles.Right
             Dim MoreSettingsPanel As New TableLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True, .ColumnCount = 1, .Visible = False}
-            Dim extendOnPrint As LaSwitch = New LaSwitch With {.Text = "Generate full profile"}
-            extendOnPrint.AccessibleName = extendOnPrint.Text
-            extendOnPrint.Checked = completeProfile
-            extendOnPrint.Dock = DockStyle.Top
-            Dim noteFoldedBore As Label = LaTheme.Label("Adjust the bore in the print copy only, if required.", False)
-            noteFoldedBore.ForeColor = LaTheme.Muted
-            Dim extendToFaceMold As LaSwitch = New LaSwitch With {.Text = "Extend full threads"}
-            extendToFaceMold.AccessibleName = extendToFaceMold.Text
-            extendToFaceMold.Checked = continueFull
-            extendToFaceMold.Dock = DockStyle.Top
-            Dim noteFaceMold As Label = LaTheme.Label("Extend only automatic full threads across matching contiguous sections.", False)
-            noteFaceMold.ForeColor = LaTheme.Muted
-            Dim extendShortRuns As LaSwitch = New LaSwitch With {.Text = "Allow shallow print profile"}
-            extendShortRuns.AccessibleName = extendShortRuns.Text
-            extendShortRuns.Checked = allowShallow
-            extendShortRuns.Dock = DockStyle.Top
+            Dim fullProfileSwitch As LaSwitch = New LaSwitch With {.Text = "Generate full profile"}
+            fullProfileSwitch.AccessibleName = fullProfileSwitch.Text
+            fullProfileSwitch.Checked = completeProfile
+            fullProfileSwitch.Dock = DockStyle.Top
+            Dim fullProfileNote As Label = LaTheme.Label("Adjust the bore in the print copy only, if required.", False)
+            fullProfileNote.ForeColor = LaTheme.Muted
+            Dim extendFullSwitch As LaSwitch = New LaSwitch With {.Text = "Extend full threads"}
+            extendFullSwitch.AccessibleName = extendFullSwitch.Text
+            extendFullSwitch.Checked = continueFull
+            extendFullSwitch.Dock = DockStyle.Top
+            Dim extendFullNote As Label = LaTheme.Label("Extend only automatic full threads across matching contiguous sections.", False)
+            extendFullNote.ForeColor = LaTheme.Muted
+            Dim shallowSwitch As LaSwitch = New LaSwitch With {.Text = "Allow shallow print profile"}
+            shallowSwitch.AccessibleName = shallowSwitch.Text
+            shallowSwitch.Checked = allowShallow
+            shallowSwitch.Dock = DockStyle.Top
             Dim StatusLabel As Label = LaTheme.Label("", False)
             StatusLabel.ForeColor = LaTheme.Amber
-            MoreSettingsPanel.Controls.Add(extendOnPrint, 0, 0)
-            MoreSettingsPanel.Controls.Add(noteFoldedBore, 0, 1)
-            MoreSettingsPanel.Controls.Add(extendToFaceMold, 0, 2)
-            MoreSettingsPanel.Controls.Add(noteFaceMold, 0, 3)
-            MoreSettingsPanel.Controls.Add(extendShortRuns, 0, 4)
+            MoreSettingsPanel.Controls.Add(fullProfileSwitch, 0, 0)
+            MoreSettingsPanel.Controls.Add(fullProfileNote, 0, 1)
+            MoreSettingsPanel.Controls.Add(extendFullSwitch, 0, 2)
+            MoreSettingsPanel.Controls.Add(extendFullNote, 0, 3)
+            MoreSettingsPanel.Controls.Add(shallowSwitch, 0, 4)
             MoreSettingsPanel.Controls.Add(StatusLabel, 0, 5)
             ' The More settings toggle sits beside the clearance stepper. The panel it opens is
             ' in conversionOptions, two rows further down the main layout.
@@ -354,32 +354,32 @@ Partial Public Module ThreadEngine
                                             form.PerformLayout()
                                           End Sub
 
-            Dim outputName As New TableLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True, .ColumnCount = 2, .RowCount = 2, .Margin = New Padding(0, 0, 0, 6)}
-            outputName.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
-            outputName.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
-            outputName.RowStyles.Add(New RowStyle(SizeType.AutoSize))
-            outputName.RowStyles.Add(New RowStyle(SizeType.AutoSize))
-            outputName.Margin = New Padding(0, 0, 0, 6)
+            Dim outputFolderTable As New TableLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True, .ColumnCount = 2, .RowCount = 2, .Margin = New Padding(0, 0, 0, 6)}
+            outputFolderTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
+            outputFolderTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
+            outputFolderTable.RowStyles.Add(New RowStyle(SizeType.AutoSize))
+            outputFolderTable.RowStyles.Add(New RowStyle(SizeType.AutoSize))
+            outputFolderTable.Margin = New Padding(0, 0, 0, 6)
             Dim outputFolderCaption As Label = LaTheme.Label("Output folder", True)
-            outputName.Controls.Add(outputFolderCaption, 0, 0)
-            outputName.SetColumnSpan(outputFolderCaption, 2)
+            outputFolderTable.Controls.Add(outputFolderCaption, 0, 0)
+            outputFolderTable.SetColumnSpan(outputFolderCaption, 2)
             ' Shows LaTheme.FolderLabel's form of the path. The full path stays in the tooltip
             ' and the accessible description.
-            Dim InputBox As New TextBox With {.ReadOnly = True, .Text = LaTheme.FolderLabel(OutputPath), .Font = form.Font, .BorderStyle = BorderStyle.None, .BackColor = LaTheme.Paper, .ForeColor = LaTheme.Ink, .Dock = DockStyle.Fill, .Margin = New Padding(38, 14, 8, 10), .AccessibleName = "Output folder for IPT and STL", .AccessibleDescription = OutputPath}
-            Tips.SetToolTip(InputBox, OutputPath)
+            Dim OutputFolderBox As New TextBox With {.ReadOnly = True, .Text = LaTheme.FolderLabel(OutputPath), .Font = form.Font, .BorderStyle = BorderStyle.None, .BackColor = LaTheme.Paper, .ForeColor = LaTheme.Ink, .Dock = DockStyle.Fill, .Margin = New Padding(38, 14, 8, 10), .AccessibleName = "Output folder for IPT and STL", .AccessibleDescription = OutputPath}
+            Tips.SetToolTip(OutputFolderBox, OutputPath)
             Dim CardPanel As New TableLayoutPanel With {.AutoSize = True, .Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 1, .Margin = New Padding(0, 4, 10, 4), .MinimumSize = New Size(0, 48)}
             CardPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
             CardPanel.RowStyles.Add(New RowStyle(SizeType.AutoSize))
-            CardPanel.Controls.Add(InputBox, 0, 0)
+            CardPanel.Controls.Add(OutputFolderBox, 0, 0)
             AddHandler CardPanel.Paint, Sub(sender, e)
-                                          Dim colors As Color = If(InputBox.Focused, LaTheme.Ink, LaTheme.Line)
+                                          Dim colors As Color = If(OutputFolderBox.Focused, LaTheme.Ink, LaTheme.Line)
                                           ControlPaint.DrawBorder(e.Graphics, CardPanel.ClientRectangle, colors, ButtonBorderStyle.Solid)
                                         End Sub
             Dim selectFolder As LaButton = LaTheme.Button("Choose folder", False, "folder")
             selectFolder.Width = 188
             selectFolder.Dock = DockStyle.Fill
-            outputName.Controls.Add(CardPanel, 0, 1)
-            outputName.Controls.Add(selectFolder, 1, 1)
+            outputFolderTable.Controls.Add(CardPanel, 0, 1)
+            outputFolderTable.Controls.Add(selectFolder, 1, 1)
 
             ' Never shown. It is the report source for the details, copy and diagnosis menu
             ' entries.
@@ -405,27 +405,27 @@ Partial Public Module ThreadEngine
             statusFrame.RowStyles.Add(New RowStyle(SizeType.AutoSize))
             statusFrame.RowStyles.Add(New RowStyle(SizeType.AutoSize))
             Dim legend As New FlowLayoutPanel With {.AutoSize = True, .Dock = DockStyle.Top, .WrapContents = True, .Margin = New Padding(0)}
-            Dim MessageLabel2 As Label = LaTheme.Label("IPT + STL", False)
-            MessageLabel2.Font = LaTheme.Typeface(10.5F)
-            MessageLabel2.BackColor = LaTheme.Soft
-            MessageLabel2.ForeColor = LaTheme.Muted
-            MessageLabel2.Padding = New Padding(8, 3, 8, 3)
-            MessageLabel2.Margin = New Padding(0, 0, 0, 4)
-            legend.Controls.AddRange(New Control() {DescriptionLabel, MessageLabel2})
+            Dim OutputFormatLabel As Label = LaTheme.Label("IPT + STL", False)
+            OutputFormatLabel.Font = LaTheme.Typeface(10.5F)
+            OutputFormatLabel.BackColor = LaTheme.Soft
+            OutputFormatLabel.ForeColor = LaTheme.Muted
+            OutputFormatLabel.Padding = New Padding(8, 3, 8, 3)
+            OutputFormatLabel.Margin = New Padding(0, 0, 0, 4)
+            legend.Controls.AddRange(New Control() {DescriptionLabel, OutputFormatLabel})
             statusFrame.Controls.Add(legend, 0, 0)
-            Dim helpThread As LaButton = LaTheme.Button("Help", False, "help")
-            helpThread.Width = 104
-            helpThread.Margin = New Padding(0)
-            statusFrame.Controls.Add(helpThread, 0, 1)
+            Dim helpButton As LaButton = LaTheme.Button("Help", False, "help")
+            helpButton.Width = 104
+            helpButton.Margin = New Padding(0)
+            statusFrame.Controls.Add(helpButton, 0, 1)
             SeparatorPanel.Controls.Add(statusFrame, 0, 0)
             Dim ActionsPanel As New FlowLayoutPanel With {.AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink, .Anchor = AnchorStyles.Right, .FlowDirection = FlowDirection.RightToLeft, .WrapContents = False, .Margin = New Padding(12, 0, 0, 0)}
             Dim cancelButton As LaButton = LaTheme.Button("Cancel", False, "")
             cancelButton.Width = 152
             cancelButton.DialogResult = DialogResult.Cancel
-            Dim preview As LaButton = LaTheme.Button("Create print copy", True, "arrow")
-            preview.Width = 300
-            preview.Height = 56
-            ActionsPanel.Controls.AddRange(New Control() {preview, cancelButton})
+            Dim createButton As LaButton = LaTheme.Button("Create print copy", True, "arrow")
+            createButton.Width = 300
+            createButton.Height = 56
+            ActionsPanel.Controls.AddRange(New Control() {createButton, cancelButton})
             SeparatorPanel.Controls.Add(ActionsPanel, 1, 0)
             AddHandler SeparatorPanel.Resize, Sub()
                                                 ' A height of 0 means no height limit, so the status
@@ -437,31 +437,31 @@ Partial Public Module ThreadEngine
             Dim menuCopy As New ToolStripMenuItem("Copy details")
             Dim menuDetails As New ToolStripMenuItem("Show check details")
             Dim menuReport As New ToolStripMenuItem("Send diagnosis")
-            Dim menuPreferences As New ToolStripMenuItem("License settings")
+            Dim menuLicense As New ToolStripMenuItem("License settings")
             LaTheme.ApplyMenu(PrimaryMenu)
             LaTheme.ApplyMenu(SecondaryMenu)
             SecondaryMenu.Font = form.Font
-            SecondaryMenu.Items.AddRange(New ToolStripItem() {menuDetails, menuCopy, New ToolStripSeparator, menuPreferences, menuReport})
-            AddHandler helpThread.Click, Sub()
-                                           SecondaryMenu.Show(helpThread, New Point(0, helpThread.Height + 4))
+            SecondaryMenu.Items.AddRange(New ToolStripItem() {menuDetails, menuCopy, New ToolStripSeparator, menuLicense, menuReport})
+            AddHandler helpButton.Click, Sub()
+                                           SecondaryMenu.Show(helpButton, New Point(0, helpButton.Height + 4))
                                          End Sub
             AddHandler menuDetails.Click, Sub()
                                             ResultDialog("Check details", "", ReportTextBox.Text, log, owner)
                                           End Sub
 
-            AddHandler menuPreferences.Click, Sub() OpenLicenseSettings(app.MainFrameHWND)
+            AddHandler menuLicense.Click, Sub() OpenLicenseSettings(app.MainFrameHWND)
 
-            Dim PendingRows As New List(Of Integer)
-            Dim ActiveIndex As Integer = -1
-            Dim CurrentName As String = ""
-            Dim CurrentProfile As String = ""
+            Dim ConflictRows As New List(Of Integer)
+            Dim ConflictIndex As Integer = -1
+            Dim ReportText As String = ""
+            Dim LoggedReportText As String = ""
             Dim ApplyAction As Action = Sub()
                                           ' Exits early with no selection or a row outside
                                           ' specs. Otherwise any selection change closes the
                                           ' details panel.
                                           If grid.SelectedCells.Count = 0 OrElse grid.SelectedCells(0).RowIndex >= specs.Count Then Return
                                           DetailsPanel.Visible = False
-                                          SelectedIndex = -1
+                                          DetailsRow = -1
                                         End Sub
             Dim RefreshAction As Action = Sub()
                                             grid.SuspendLayout()
@@ -470,42 +470,42 @@ Partial Public Module ThreadEngine
                                             Next ix
                                             grid.ResumeLayout()
                                             grid.Invalidate()
-                                            ' Keeps Progress a valid row whenever rows exist. A
+                                            ' Keeps ChosenRow a valid row whenever rows exist. A
                                             ' value of -1, or one left past the end, falls back
                                             ' to row 0.
-                                            If specs.Count > 0 AndAlso (Progress < 0 OrElse Progress >= specs.Count) Then Progress = 0
+                                            If specs.Count > 0 AndAlso (ChosenRow < 0 OrElse ChosenRow >= specs.Count) Then ChosenRow = 0
                                             mapButton.Text = "Map face …"
                                             mapButton.Glyph = "arrow"
                                             mapButton.Dark = True
                                             mapButton.Enabled = specs.Count > 0
-                                            preview.Text = "Create print copy"
+                                            createButton.Text = "Create print copy"
                                           End Sub
             ' The dialog's check (DialogControls.RefreshDialogState) fills the report, the labels and
             ' the notices and enables the confirm button; Send diagnosis reports from it too.
-            Dim diagnosis As New DialogControls(Nothing) With {.DialogHandlers = New DialogContext2 With {.Owner = form, .Tips = Tips, .RunState = New ConversionView(Nothing) With {.InventorApp = app, .cr = specs, .ct = threadFaces, .PartDoc = doc, .OutputPath = OutputPath, .ReportBuilder = log, .SourcePath = folder}},
-                                                          .db = grid, .ee = preview, .dz = extendToFaceMold, .dv = extendOnPrint, .du = extendShortRuns, .de = clearanceInput, .dx = clearanceUp, .dy = clearanceDown, .dr = mapButton, .ed = printDialog, .ei = importantNotices, .dg = conversionOptions,
-                                                          .HintLabel = HintLabel, .StatusLabel = StatusLabel, .DescriptionLabel = DescriptionLabel, .ReportTextBox = ReportTextBox, .MessageLabel2 = MessageLabel2, .InputBox = InputBox, .SettingsMenuItem = SettingsMenuItem,
-                                                          .EmptyStatePanel = EmptyStatePanel, .EmptyStateLabel = EmptyStateLabel, .PendingRows = PendingRows, .RefreshAction = RefreshAction, .ApplyAction = ApplyAction}
+            Dim dialogState As New DialogControls(Nothing) With {.DialogHandlers = New SetupDialogContext With {.Owner = form, .Tips = Tips, .RunState = New ConversionView(Nothing) With {.InventorApp = app, .Threads = specs, .BodyRuns = bodyRuns, .PartDoc = doc, .OutputPath = OutputPath, .ReportBuilder = log, .SourcePath = folder}},
+                                                          .Grid = grid, .CreateButton = createButton, .ExtendFullSwitch = extendFullSwitch, .FullProfileSwitch = fullProfileSwitch, .ShallowSwitch = shallowSwitch, .ClearanceInput = clearanceInput, .ClearanceUp = clearanceUp, .ClearanceDown = clearanceDown, .MapButton = mapButton, .PrintButton = printButton, .ImportantNotices = importantNotices, .ConversionOptions = conversionOptions,
+                                                          .HintLabel = HintLabel, .StatusLabel = StatusLabel, .DescriptionLabel = DescriptionLabel, .ReportTextBox = ReportTextBox, .OutputFormatLabel = OutputFormatLabel, .OutputFolderBox = OutputFolderBox, .SelectMappedMenuItem = SelectMappedMenuItem,
+                                                          .EmptyStatePanel = EmptyStatePanel, .EmptyStateLabel = EmptyStateLabel, .ConflictRows = ConflictRows, .RefreshAction = RefreshAction, .ApplyAction = ApplyAction}
             ' Used by most option changes. The check repaints the rows, then hides the details
             ' panel, because the shown details may no longer match the new settings.
-            Dim CloseAction As Action = AddressOf diagnosis.RefreshDialogState
-            diagnosis.CloseAction = CloseAction
+            Dim CheckAction As Action = AddressOf dialogState.RefreshDialogState
+            dialogState.CheckAction = CheckAction
             AddHandler clearanceInput.ValueChanged, Sub()
-                                                      CloseAction()
+                                                      CheckAction()
                                                     End Sub
-            AddHandler extendToFaceMold.CheckedChanged, Sub()
+            AddHandler extendFullSwitch.CheckedChanged, Sub()
                                                           ' Unlike the other switches, this one only refreshes
                                                           ' and leaves an open details panel visible.
                                                           RefreshAction()
                                                         End Sub
-            AddHandler extendShortRuns.CheckedChanged, Sub()
-                                                         CloseAction()
+            AddHandler shallowSwitch.CheckedChanged, Sub()
+                                                         CheckAction()
                                                        End Sub
-            AddHandler extendOnPrint.CheckedChanged, Sub()
-                                                       CloseAction()
+            AddHandler fullProfileSwitch.CheckedChanged, Sub()
+                                                       CheckAction()
                                                      End Sub
             ' While IsBusy is set, CellValueChanged ignores writes to the Generate cells. Bulk
-            ' updates then run CloseAction once instead of once per row.
+            ' updates then run CheckAction once instead of once per row.
             Dim IsBusy As Boolean = False
             AddHandler grid.CurrentCellDirtyStateChanged, Sub()
                                                             ' A checkbox edit normally stays uncommitted until
@@ -522,10 +522,10 @@ Partial Public Module ThreadEngine
                                                 Dim newSelected As Boolean = CBool(grid.Rows(e.RowIndex).Cells("Generate").Value)
                                                 specs(e.RowIndex).SelectedForConversion = newSelected
                                                 ' Checking a row makes it the row reported back
-                                                ' through selected. Unchecking leaves Progress where
-                                                ' it was.
-                                                If newSelected Then Progress = e.RowIndex
-                                                CloseAction()
+                                                ' through selected. Unchecking leaves ChosenRow
+                                                ' where it was.
+                                                If newSelected Then ChosenRow = e.RowIndex
+                                                CheckAction()
                                               End Sub
             Dim ToggleAction As Action(Of Boolean) = Sub(flag As Boolean)
                                                        IsBusy = True
@@ -537,36 +537,36 @@ Partial Public Module ThreadEngine
                                                          grid.Rows(rowIndex).Cells("Generate").Value = specs(rowIndex).SelectedForConversion
                                                        Next rowIndex
                                                        IsBusy = False
-                                                       CloseAction()
+                                                       CheckAction()
                                                      End Sub
             AddHandler menuSelectAll.Click, Sub() ToggleAction(True)
             AddHandler menuClear.Click, Sub() ToggleAction(False)
-            AddHandler SettingsMenuItem.Click, Sub()
+            AddHandler SelectMappedMenuItem.Click, Sub()
                                                  For rowIndex As Integer = 0 To specs.Count - 1
                                                    ' This writes only the grid cells, without IsBusy.
                                                    ' Any change therefore reaches specs through the
                                                    ' CellValueChanged handler, which can also move
-                                                   ' Progress.
+                                                   ' ChosenRow.
                                                    grid.Rows(rowIndex).Cells("Generate").Value = specs(rowIndex).Supported AndAlso MappingComplete(specs(rowIndex))
                                                  Next rowIndex
-                                                 CloseAction()
+                                                 CheckAction()
                                                End Sub
             AddHandler grid.SelectionChanged, Sub()
                                                 If grid.SelectedCells.Count = 0 Then Return
                                                 ApplyAction()
                                               End Sub
-            Dim SelectAction As Action(Of Integer) = Sub(blockedRow As Integer)
-                                                       If blockedRow < 0 OrElse blockedRow >= specs.Count Then Return
+            Dim ToggleDetailsAction As Action(Of Integer) = Sub(row As Integer)
+                                                       If row < 0 OrElse row >= specs.Count Then Return
                                                        ' Asking for the details of the row already shown
                                                        ' closes the panel, so the Details button and F1 act
                                                        ' as toggles.
-                                                       If DetailsPanel.Visible AndAlso SelectedIndex = blockedRow Then
+                                                       If DetailsPanel.Visible AndAlso DetailsRow = row Then
                                                          DetailsPanel.Visible = False
-                                                         SelectedIndex = -1
+                                                         DetailsRow = -1
                                                        Else
-                                                         DetailsText.Text = String.Join(vbCrLf, New String() {specs(blockedRow).Name, specs(blockedRow).Designation, specs(blockedRow).ErrorText})
+                                                         DetailsText.Text = String.Join(vbCrLf, New String() {specs(row).Name, specs(row).Designation, specs(row).ErrorText})
                                                          DetailsPanel.Visible = True
-                                                         SelectedIndex = blockedRow
+                                                         DetailsRow = row
                                                        End If
                                                      End Sub
             AddHandler importantNotices.ActionButton.Click, Sub()
@@ -579,7 +579,7 @@ Partial Public Module ThreadEngine
                                                                   grid.CurrentCell = grid.Rows(blockedRow).Cells("c2")
                                                                   grid.Rows(blockedRow).Selected = True
                                                                   grid.Focus()
-                                                                  SelectAction(blockedRow)
+                                                                  ToggleDetailsAction(blockedRow)
                                                                   Exit For
                                                                 End If
                                                               Next blockedRow
@@ -590,19 +590,20 @@ Partial Public Module ThreadEngine
                                          ' are ignored.
                                          If e.RowIndex < 0 OrElse e.RowIndex >= specs.Count OrElse e.ColumnIndex <> grid.Columns("DetailAktion").Index Then Return
                                          ' The open row closes before the selection below can
-                                         ' hide its panel, which SelectAction would then reopen.
-                                         If DetailsPanel.Visible AndAlso SelectedIndex = e.RowIndex Then SelectAction(e.RowIndex) : Return
+                                         ' hide its panel, which ToggleDetailsAction would then
+                                         ' reopen.
+                                         If DetailsPanel.Visible AndAlso DetailsRow = e.RowIndex Then ToggleDetailsAction(e.RowIndex) : Return
                                          grid.ClearSelection()
                                          grid.CurrentCell = grid.Rows(e.RowIndex).Cells("c2")
                                          grid.Rows(e.RowIndex).Selected = True
                                          grid.Focus()
-                                         SelectAction(e.RowIndex)
+                                         ToggleDetailsAction(e.RowIndex)
                                        End Sub
             AddHandler grid.KeyDown, Sub(sender, e)
                                        ' F1 toggles the details for the current row and stops
                                        ' further key handling.
                                        If e.KeyCode <> Keys.F1 OrElse grid.CurrentRow Is Nothing Then Return
-                                       SelectAction(grid.CurrentRow.Index)
+                                       ToggleDetailsAction(grid.CurrentRow.Index)
                                        e.Handled = True
                                      End Sub
             AddHandler deselectThreadButton.Click, Sub()
@@ -611,7 +612,7 @@ Partial Public Module ThreadEngine
                                                      grid.CurrentRow.Cells("Generate").Value = False
                                                      ' Deselecting also makes this row the reported one,
                                                      ' even though it is no longer ticked.
-                                                     Progress = grid.CurrentRow.Index
+                                                     ChosenRow = grid.CurrentRow.Index
                                                      RefreshAction()
                                                    End Sub
             AddHandler mapButton.Click, Sub()
@@ -619,7 +620,7 @@ Partial Public Module ThreadEngine
                                           ' back as selected. Add thread below does not need
                                           ' one.
                                           If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.Index < 0 OrElse grid.CurrentRow.Index >= specs.Count Then Return
-                                          Progress = grid.CurrentRow.Index
+                                          ChosenRow = grid.CurrentRow.Index
                                           ResultCode = 2
                                           form.DialogResult = DialogResult.OK
                                           form.Close()
@@ -629,28 +630,28 @@ Partial Public Module ThreadEngine
                                           form.DialogResult = DialogResult.OK
                                           form.Close()
                                         End Sub
-            AddHandler printDialog.Click, Sub()
+            AddHandler printButton.Click, Sub()
                                             If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.Index < 0 OrElse grid.CurrentRow.Index >= specs.Count Then Return
-                                            Progress = grid.CurrentRow.Index
+                                            ChosenRow = grid.CurrentRow.Index
                                             ResultCode = 4
                                             form.DialogResult = DialogResult.OK
                                             form.Close()
                                           End Sub
-            AddHandler preview.Click, Sub()
+            AddHandler createButton.Click, Sub()
                                         ' Creating the print copy needs no current row. It works
                                         ' on the ticked rows in specs.
                                         ResultCode = 1
                                         form.DialogResult = DialogResult.OK
                                         form.Close()
                                       End Sub
-            AddHandler selectFolder.Click, AddressOf diagnosis.ChooseOutputFolder
+            AddHandler selectFolder.Click, AddressOf dialogState.ChooseOutputFolder
             AddHandler menuCopy.Click, Sub()
                                          ' Clipboard.SetText throws on a null or empty string,
                                          ' so an empty report is not copied.
                                          If Not String.IsNullOrEmpty(ReportTextBox.Text) Then Clipboard.SetText(ReportTextBox.Text)
                                        End Sub
             ' Send diagnosis hands the dialog's options to the support draft (DiagnosticMailService).
-            AddHandler menuReport.Click, AddressOf diagnosis.CreateSupportDraft
+            AddHandler menuReport.Click, AddressOf dialogState.CreateSupportDraft
             main.Controls.Add(header, 0, 0)
             main.Controls.Add(notice, 0, 1)
             main.Controls.Add(selectionBar, 0, 2)
@@ -660,31 +661,31 @@ Partial Public Module ThreadEngine
             main.Controls.Add(importantNotices, 0, 6)
             main.Controls.Add(clearanceTable, 0, 7)
             main.Controls.Add(conversionOptions, 0, 8)
-            main.Controls.Add(outputName, 0, 9)
-            form.Controls.Add(ToolbarPanel)
+            main.Controls.Add(outputFolderTable, 0, 9)
+            form.Controls.Add(ScrollPanel)
             form.Controls.Add(SeparatorPanel)
             form.Controls.Add(ReportTextBox)
             ' Enter starts the print copy and Escape cancels, through the buttons' DialogResult.
-            form.AcceptButton = preview
+            form.AcceptButton = createButton
             form.CancelButton = cancelButton
             Dim firstMissing As Integer = specs.FindIndex(Function(s) s.SelectedForConversion AndAlso Not MappingComplete(s))
             ' Opens on the first row that is ticked but not fully mapped, so Map face acts on it
             ' without another click. As above, c2 is used because c1 is hidden.
             If firstMissing >= 0 Then grid.CurrentCell = grid.Rows(firstMissing).Cells("c2")
-            ' Runs once before showing, so Progress and the button states are valid from the
+            ' Runs once before showing, so ChosenRow and the button states are valid from the
             ' first frame.
-            CloseAction()
+            CheckAction()
             Dim result As DialogResult = form.ShowDialog(owner)
             ' These values are written back even when the dialog was cancelled. The caller gets
             ' the edited clearance, switches and folder in every case.
             clearance = CDbl(clearanceInput.Value)
-            continueFull = extendToFaceMold.Checked
-            allowShallow = extendShortRuns.Checked
-            completeProfile = extendOnPrint.Checked
-            outputRoot = diagnosis.DialogHandlers.RunState.OutputPath
+            continueFull = extendFullSwitch.Checked
+            allowShallow = shallowSwitch.Checked
+            completeProfile = fullProfileSwitch.Checked
+            outputRoot = dialogState.DialogHandlers.RunState.OutputPath
             ' Stays -1 only when specs is empty. Otherwise RefreshAction has already clamped it
             ' to a valid row index.
-            selected = Progress
+            selected = ChosenRow
             ' Cancel, Escape and the close box all give DialogResult.Cancel and return 0,
             ' whatever ResultCode was set. Otherwise the code is 1 create print copy, 2 map
             ' face, 3 add thread or 4 3D print.
