@@ -124,8 +124,7 @@ Partial Module ThreadEngine
                 Else
                     ' Only the first line is shown, which is the exception message when validation
                     ' failed.
-                    Dim detail As String = ReportTextBox.Text.Split(New String() {vbCrLf}, StringSplitOptions.None)(0)
-                    DescriptionLabel.Text = detail
+                    DescriptionLabel.Text = ReportTextBox.Text.Split(New String() {vbCrLf}, StringSplitOptions.None)(0)
                 End If
                 notices.Add(ReportTextBox.Text)
             End If

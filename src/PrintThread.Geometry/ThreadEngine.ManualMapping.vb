@@ -75,19 +75,19 @@ Partial Public Module ThreadEngine
                  "Select a boundary edge at either end of the contiguous cylinder region.")
             ' The start position belongs to the selected edge; the thread progresses
             ' from that point toward the opposite end of the cylinder region.
-            Dim direction As Inventor.Point =
+            Dim farEnd As Inventor.Point =
                 PointAlong(runSelection.Base, runSelection.Axis,
                            If(Math.Abs(startPosition - runSelection.Low) < 0.00003, runSelection.High, runSelection.Low))
             ' forward points from the start edge to the opposite end. Its length before
             ' normalising is the whole region length in cm.
-            Dim forward As Inventor.Vector = centre.VectorTo(direction)
+            Dim forward As Inventor.Vector = centre.VectorTo(farEnd)
             Dim availableCm As Double = forward.Length
             forward.Normalize()
-            ' Despite the Cm suffix, defaultOffsetCm, previousJobEndCm and defaultLengthCm hold
-            ' millimetres. They are filled as cm × 10, passed to ManualSettings as offsetMM and
-            ' lengthMM, and divided by 10 before they become model lengths.
-            Dim defaultOffsetCm As Double = 0
-            Dim previousJobEndCm As Double = 0
+            ' defaultOffsetMM, previousJobEndMM and defaultLengthMM hold millimetres. They are
+            ' filled as cm × 10, passed to ManualSettings as offsetMM and lengthMM, and divided by
+            ' 10 before they become model lengths.
+            Dim defaultOffsetMM As Double = 0
+            Dim previousJobEndMM As Double = 0
 
             For Each point In spec.BasePoints
                 Dim distance As Double = runSelection.Base.VectorTo(point).CrossProduct(runSelection.Axis).Length
@@ -100,16 +100,16 @@ Partial Public Module ThreadEngine
                 If spec.RecoverLostHole AndAlso (offset < -0.00003 OrElse offset > availableCm + 0.00003) Then Continue For
                 ' Only the first base point that lies on the axis or on the cylinder wall, and not
                 ' beyond the far end, sets the defaults. offset is signed along forward, so a
-                ' point 0.2 cm before the start edge gives offset -0.2 and previousJobEndCm 2
+                ' point 0.2 cm before the start edge gives offset -0.2 and previousJobEndMM 2
                 ' (mm).
                 If offset < availableCm + 0.00003 Then
-                    defaultOffsetCm = ManualOffsetAtStart(offset, availableCm) * 10
-                    previousJobEndCm = Math.Max(0, -offset) * 10
+                    defaultOffsetMM = ManualOffsetAtStart(offset, availableCm) * 10
+                    previousJobEndMM = Math.Max(0, -offset) * 10
                     ' A base point strictly inside the region ends the search with its offset. A
                     ' point at the far end falls through: its carry-over is reset and the reversed
                     ' start is logged.
                     If offset < availableCm - 0.00003 Then Exit For
-                    previousJobEndCm = 0
+                    previousJobEndMM = 0
                     log.AppendLine("STARTKANTE " & spec.Name & ": alter Startpunkt liegt am gegenüberliegenden Ende; Abstand 0 ab der gewählten Kante vorbelegt.")
                     Exit For
                 End If
@@ -118,29 +118,29 @@ Partial Public Module ThreadEngine
             ' A full thread takes what remains after the offset. Otherwise it takes the native
             ' depth less the part that lay before the start edge. Example: depth 1.2 cm, point 2
             ' mm before the edge, so 12 − 2 = 10 mm.
-            Dim defaultLengthCm As Double =
-                If(spec.NativeFull, availableCm * 10 - defaultOffsetCm,
-                   Math.Max(0, spec.NativeDepth * 10 - previousJobEndCm))
+            Dim defaultLengthMM As Double =
+                If(spec.NativeFull, availableCm * 10 - defaultOffsetMM,
+                   Math.Max(0, spec.NativeDepth * 10 - previousJobEndMM))
             ' Caps a partial depth to the remaining region. With 8 mm available and offset 0, the
             ' 10 mm above becomes 8 mm.
-            If spec.NativeDepth > 0 AndAlso Not spec.NativeFull Then defaultLengthCm = Math.Min(defaultLengthCm, availableCm * 10 - defaultOffsetCm)
+            If spec.NativeDepth > 0 AndAlso Not spec.NativeFull Then defaultLengthMM = Math.Min(defaultLengthMM, availableCm * 10 - defaultOffsetMM)
             Dim stations As Integer = If(spec.ExpectedCount > 0, spec.ExpectedCount, 1)
             ' The four ByRef values come back as the user confirmed them. For a manual spec,
             ' diameter, pitch, hand and kind are also written into spec, so the job below must be
             ' built only after this call.
-            If Not ManualSettings(spec, availableCm * 10, defaultOffsetCm, defaultLengthCm, stations, owner) Then Return
+            If Not ManualSettings(spec, availableCm * 10, defaultOffsetMM, defaultLengthMM, stations, owner) Then Return
 
             Dim job As New ThreadJob With {
                 .Name = spec.Name & " #" & (spec.Jobs.Count + 1).ToString(),
                 .Designation = "M" & Fmt(spec.DiameterMM) & "x" & Fmt(spec.PitchMM),
                 .DiameterMM = spec.DiameterMM,
-                .Origin = PointAlong(centre, forward, defaultOffsetCm / 10),
+                .Origin = PointAlong(centre, forward, defaultOffsetMM / 10),
                 .Axis = forward,
                 .Internal = spec.Internal,
                 .RightHand = spec.RightHand,
                 .Pitch = spec.PitchMM / 10,
-                .Length = defaultLengthCm / 10,
-                .AvailableLength = availableCm - defaultOffsetCm / 10,
+                .Length = defaultLengthMM / 10,
+                .AvailableLength = availableCm - defaultOffsetMM / 10,
                 .OriginalRadius = threadCylinder.Radius,
                 .ManualMapping = True,
                 .Assignment = "Manuell bestätigt; " & runSelection.FaceCount.ToString() & " Zylinderflächen"
@@ -168,8 +168,8 @@ Partial Public Module ThreadEngine
             spec.NoCurrentCylinder = False
             log.AppendLine("MANUELL " & job.Name & " | " & job.Designation &
                            " | Stellenzahl=" & stations.ToString() &
-                           " | Offset=" & Fmt(defaultOffsetCm) &
-                           " mm | Länge=" & Fmt(defaultLengthCm) &
+                           " | Offset=" & Fmt(defaultOffsetMM) &
+                           " mm | Länge=" & Fmt(defaultLengthMM) &
                            " mm | Richtung=" & VectorText(job.Axis))
         Finally
             ' Runs on every exit, including Esc on either pick and a failed check.

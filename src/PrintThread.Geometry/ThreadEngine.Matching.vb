@@ -100,9 +100,9 @@ Partial Public Module ThreadEngine
     Private Const CylinderAxisToleranceCm As Double = 0.00001R
     Private Function PointAlong(ByVal origin As Point, ByVal axis As Vector, ByVal distance As Double) As Point
         Dim p = origin.Copy()
-        Dim move_ = axis.Copy()
-        move_.ScaleBy(distance)
-        p.TranslateBy(move_)
+        Dim offset = axis.Copy()
+        offset.ScaleBy(distance)
+        p.TranslateBy(offset)
         Return p
     End Function
     ''' <summary>
@@ -309,28 +309,28 @@ Partial Public Module ThreadEngine
         If runHigh <= 0.00003R Then Return Nothing
         ' Example: a run from -0.2 to 1.5 cm with depth 1.0 gives begin 0, end 1.0, Length 1.0 and
         ' AvailableLength 1.5. Full depth uses the run end instead.
-        Dim begin_ = Math.Max(0.0R, runLow)
-        Dim end_ = If(s.NativeFull, runHigh, Math.Min(runHigh, s.NativeDepth))
+        Dim threadStart = Math.Max(0.0R, runLow)
+        Dim threadEnd = If(s.NativeFull, runHigh, Math.Min(runHigh, s.NativeDepth))
         ' The pitch is passed in cm.
-        If Not ThreadLengthFits(end_ - begin_, s.PitchMM / 10.0R) Then Return Nothing
+        If Not ThreadLengthFits(threadEnd - threadStart, s.PitchMM / 10.0R) Then Return Nothing
 
         Dim j As New ThreadJob()
         j.Name = s.Name & " #" & number.ToString()
         j.Designation = s.Designation
         j.DiameterMM = s.DiameterMM
-        j.Origin = PointAlong(start, axis, begin_)
+        j.Origin = PointAlong(start, axis, threadStart)
         j.Axis = axis.Copy()
         j.Internal = s.Internal
         j.RightHand = s.RightHand
         j.Pitch = s.PitchMM / 10.0R
-        j.Length = end_ - begin_
-        j.AvailableLength = runHigh - begin_
+        j.Length = threadEnd - threadStart
+        j.AvailableLength = runHigh - threadStart
         j.OriginalRadius = run.Radius
         j.Assignment = "Automatisch"
         j.LinkedOversize = linkedExternal AndAlso IsOversizeBlank(s, run.Radius)
         If j.LinkedOversize Then j.Assignment &= "; verknüpftes Rohmaß Ø" & Fmt(run.Radius * 20.0R) & " mm auf M" & Fmt(s.DiameterMM) & " reduzieren; Bereich am Feature begrenzt"
         If run.FaceCount > 1 Then j.Assignment &= "; " & run.FaceCount.ToString() & " Teilflächen"
-        If begin_ > 0.00003R OrElse (Not s.NativeFull AndAlso end_ < s.NativeDepth - 0.00003R) Then j.Assignment &= "; auf aktuellen Zylinder begrenzt"
+        If threadStart > 0.00003R OrElse (Not s.NativeFull AndAlso threadEnd < s.NativeDepth - 0.00003R) Then j.Assignment &= "; auf aktuellen Zylinder begrenzt"
         Return j
     End Function
 
@@ -534,11 +534,11 @@ Partial Public Module ThreadEngine
              j.Name & ": no matching bore face found for the full profile.")
         ' Bore faces bounded only by full circles and lines get the plain ring. Any other rim goes
         ' through the healed helper body.
-        Dim curvedRims = True
+        Dim circularRims = True
         For Each face As Face In boreFaces
-            If Not HasCircularRims(face) Then curvedRims = False
+            If Not HasCircularRims(face) Then circularRims = False
         Next
-        If curvedRims Then
+        If circularRims Then
             CheckBasicBody(outer, "Kernaufbau mit kreisförmigen Rändern")
             log.AppendLine("KERNAUFBAU " & j.Name &
                 " | Kreisförmige Ränder: begrenzter Ring ohne Heilung; Aufbau ausschließlich in der Druckkopie.")
@@ -548,7 +548,7 @@ Partial Public Module ThreadEngine
         ' The helper part is opened invisibly and gets a copy of the body, so healing never
         ' touches the original document.
         Dim helper As PartDocument = Nothing
-        Dim step_ As String = "Hilfskörper für gekrümmte Lochränder öffnen"
+        Dim stage As String = "Hilfskörper für gekrümmte Lochränder öffnen"
         Try
             Dim helperTemplate As String =
                 app.FileManager.GetTemplateFile(
@@ -569,7 +569,7 @@ Partial Public Module ThreadEngine
                 app, helperDefinition.SurfaceBodies(1), j)
             Need(helperFaces.Count > 0,
                  "The selected bore face is missing from the helper body.")
-            step_ = "Heal the bore face in the helper body"
+            stage = "Heal the bore face in the helper body"
             Dim healed = helperDefinition.Features.DeleteFaceFeatures.Add(
                 helperFaces, True)
             Need(helper.Update2(False), "The bore face could not be healed.")
@@ -584,7 +584,7 @@ Partial Public Module ThreadEngine
             ' filled.
             Need(filledBody.Volume(0.000001R) > body.Volume(0.000001R),
                  "Healing did not fill the bore.")
-            step_ = "Limit the build-up ring to the healed body envelope"
+            stage = "Limit the build-up ring to the healed body envelope"
             ' Trims the ring to the filled envelope so it does not stick out past curved hole
             ' rims.
             app.TransientBRep.DoBoolean(
@@ -596,7 +596,7 @@ Partial Public Module ThreadEngine
             Return outer
         Catch ex As System.Exception
             Throw New InvalidOperationException(
-                j.Name & " | " & step_ & ": " & ex.Message &
+                j.Name & " | " & stage & ": " & ex.Message &
                 " Full profile not created. Reduce the original bore or disable full-profile mode in the dialog.",
                 ex)
         Finally

@@ -112,10 +112,8 @@ Partial Public Module ThreadEngine
             Dim bodyBefore As Double = cd.SurfaceBodies(1).Volume(0.000001)
             ' The relief profile is revolved through the full 360 degrees and cuts
             ' the ring between r0 and r1 without radial overlap.
-            Dim rc0 As Double = r0
-            Dim rc1 As Double = r1
             Dim reliefCoords(,) As Double = {
-                {rc0, 0.0}, {rc1, 0.0}, {rc1, j.Length}, {rc0, j.Length}}
+                {r0, 0.0}, {r1, 0.0}, {r1, j.Length}, {r0, j.Length}}
             Dim reliefProfile As Inventor.Profile =
                 Polygon(app, cd, plane, j, radial, reliefCoords,
                         reliefSketch, reliefAxis)
@@ -458,9 +456,9 @@ Partial Public Module ThreadEngine
                         ' The pitch is the axial advance per full turn, 2π·ax2/aphi; for example
                         ' ax2 = 0.05 and aphi = π give 0.1 cm. Edges off j.Pitch by more than 2 %
                         ' are not flanks of this coil and are skipped.
-                        Dim relativePitch As Double =
+                        Dim measuredPitch As Double =
                             Math.Abs(2.0 * Math.PI * ax2 / aphi)
-                        If Math.Abs(relativePitch - j.Pitch) > j.Pitch * 0.02 Then Continue For
+                        If Math.Abs(measuredPitch - j.Pitch) > j.Pitch * 0.02 Then Continue For
                         Dim itemSign As Integer = Math.Sign(ax2 * aphi)
                         ' If samples on one edge disagree, the hand is undecidable, so the whole
                         ' check returns 0 without trying further edges.
@@ -511,8 +509,8 @@ Partial Public Module ThreadEngine
             maxV(i) = Double.NegativeInfinity
         Next
         Dim count As UInteger
-        Dim body As Inventor.Box
-        Dim exportedDimensions() As Double
+        Dim bodyBox As Inventor.Box
+        Dim bodyDimensions() As Double
         Using reader As New BinaryReader(File.OpenRead(path))
             ' A binary STL has an 80-byte header, a uint32 triangle count, then 50 bytes per
             ' triangle (12 normal, 36 vertices, 2 attribute). For example, 1000 triangles gives 50
@@ -539,17 +537,17 @@ Partial Public Module ThreadEngine
                 reader.ReadUInt16()
             Next
         End Using
-        body = doc.ComponentDefinition.SurfaceBodies(1).PreciseRangeBox
-        exportedDimensions = {
-            (body.MaxPoint.X - body.MinPoint.X) * 10.0,
-            (body.MaxPoint.Y - body.MinPoint.Y) * 10.0,
-            (body.MaxPoint.Z - body.MinPoint.Z) * 10.0}
+        bodyBox = doc.ComponentDefinition.SurfaceBodies(1).PreciseRangeBox
+        bodyDimensions = {
+            (bodyBox.MaxPoint.X - bodyBox.MinPoint.X) * 10.0,
+            (bodyBox.MaxPoint.Y - bodyBox.MinPoint.Y) * 10.0,
+            (bodyBox.MaxPoint.Z - bodyBox.MinPoint.Z) * 10.0}
         For axis As Integer = 0 To 2
             Dim stlExtent As Double = maxV(axis) - minV(axis)
             ' The tolerance is the larger of 0.1 mm and 1 %; a 40 mm extent allows 0.4 mm.
-            Need(exportedDimensions(axis) > 0.0 AndAlso
-                 Math.Abs(stlExtent - exportedDimensions(axis)) <=
-                 Math.Max(0.1, exportedDimensions(axis) * 0.01),
+            Need(bodyDimensions(axis) > 0.0 AndAlso
+                 Math.Abs(stlExtent - bodyDimensions(axis)) <=
+                 Math.Max(0.1, bodyDimensions(axis) * 0.01),
                  "STL dimensions do not match the IPT body in millimetres.")
         Next
         log.AppendLine("STL bestätigt: " & count.ToString() &

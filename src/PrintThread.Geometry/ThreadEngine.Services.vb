@@ -82,7 +82,7 @@ Partial Public Module ThreadEngine
                             profileDepths.Add(Fmt((checkedJob.MajorRadius - checkedJob.MinorRadius) * 10))
                             checkedListed = True
                             profileMessages.Add(
-                                ProfileDepthMessage(checkedJob) & Chr(13) & Chr(10) & checkedJob.Assignment)
+                                ProfileDepthMessage(checkedJob) & vbCrLf & checkedJob.Assignment)
                             shallow = shallow OrElse checkedJob.ShallowProfile
                             coreFill = coreFill OrElse checkedJob.NeedsCoreFill
                             ' A thread shorter than two pitches is marked, e.g. pitch 0.15 cm and
@@ -91,9 +91,9 @@ Partial Public Module ThreadEngine
                         Next
                         row.Cells("RadialeTiefe").Value = String.Join("; ", profileDepths.ToArray())
                         row.Cells("RadialeTiefe").ToolTipText =
-                            String.Join(Chr(13) & Chr(10), profileMessages.ToArray())
+                            String.Join(vbCrLf, profileMessages.ToArray())
                         row.Cells("c6").ToolTipText =
-                            String.Join(Chr(13) & Chr(10), profileMessages.ToArray())
+                            String.Join(vbCrLf, profileMessages.ToArray())
                         ' Later checks overwrite earlier ones, so the order sets priority. Shallow
                         ' wins over build-up, which wins over stock size, which wins over full
                         ' profile. Reordering changes which status is shown.
@@ -475,7 +475,7 @@ Partial Public Module ThreadEngine
             End Try
             LaMessageBox.Show(
                 owner,
-                "STL opened in slicer." & Chr(13) & Chr(10) &
+                "STL opened in slicer." & vbCrLf &
                 "No physical print was started.",
                 "3D print",
                 MessageBoxButtons.OK,
@@ -541,7 +541,7 @@ Partial Public Module ThreadEngine
             root.Controls.Add(header, 0, 0)
             ' With models, this is true only when both files exist. Without models, it depends on
             ' the exact title text.
-            Dim replacedExistingIpt =
+            Dim succeeded =
                 If(hasModels,
                     iptExists AndAlso stlExists,
                     title = "IPT and STL saved")
@@ -549,12 +549,12 @@ Partial Public Module ThreadEngine
             ' into the details box.
             Dim headline =
                 message.Split(
-                    New String() {Chr(13) & Chr(10)},
+                    New String() {vbCrLf},
                     StringSplitOptions.None)(0).Trim()
-            Dim message1 = If(hasModels AndAlso (iptExists OrElse stlExists), threadCount.ToString() & " thread locations created · " & modelState, If(replacedExistingIpt, headline.Replace("The new IPT remains open.", "").Trim(), headline))
-            Dim lead = LaTheme.Label(message1, False)
+            Dim summary = If(hasModels AndAlso (iptExists OrElse stlExists), threadCount.ToString() & " thread locations created · " & modelState, If(succeeded, headline.Replace("The new IPT remains open.", "").Trim(), headline))
+            Dim lead = LaTheme.Label(summary, False)
             lead.Font = form.Font
-            lead.ForeColor = If(replacedExistingIpt OrElse title = "Check details", LaTheme.Ink, LaTheme.Amber)
+            lead.ForeColor = If(succeeded OrElse title = "Check details", LaTheme.Ink, LaTheme.Amber)
             lead.AutoSize = True
             lead.Dock = DockStyle.Top
             lead.MaximumSize = New Size(680, 0)
@@ -608,28 +608,28 @@ Partial Public Module ThreadEngine
             detailsButton.Width = 106
             Dim copyDetails = LaTheme.Button("Copy details", False, "")
             copyDetails.Width = 190
-            copyDetails.Visible = (Not replacedExistingIpt AndAlso title <> "Check details")
+            copyDetails.Visible = (Not succeeded AndAlso title <> "Check details")
             AddHandler copyDetails.Click, Sub() CopyDiagnostic(log.ToString(), form)
             Dim closeButton = LaTheme.Button("Close", False, "")
             closeButton.Width = 116
             closeButton.DialogResult = DialogResult.Cancel
-            Dim actionButton = LaTheme.Button("Open folder", True, "arrow")
-            actionButton.Width = 224
+            Dim openFolderButton = LaTheme.Button("Open folder", True, "arrow")
+            openFolderButton.Width = 224
             Dim canOpenFolder = folderPath <> "" AndAlso IO.Directory.Exists(folderPath)
-            actionButton.Visible = canOpenFolder
-            actionButton.Enabled = canOpenFolder
-            AddHandler actionButton.Click, Sub()
+            openFolderButton.Visible = canOpenFolder
+            openFolderButton.Enabled = canOpenFolder
+            AddHandler openFolderButton.Click, Sub()
                                                ' UseShellExecute must be True on .NET 8 for a
                                                ' folder path to open in Explorer, because the
                                                ' default is False.
                                                Process.Start(New ProcessStartInfo(folderPath) With {.UseShellExecute = True})
                                            End Sub
-            Dim privacyButton = LaTheme.Button("3D print", False, "printer")
-            privacyButton.Width = 150
-            privacyButton.Visible = stlExists
-            privacyButton.Enabled = stlExists
-            AddHandler privacyButton.Click, Sub() OpenCurrentStlInSlicer(stlPath, form)
-            actions.Controls.AddRange(New Control() {detailsButton, copyDetails, closeButton, actionButton, privacyButton})
+            Dim slicerButton = LaTheme.Button("3D print", False, "printer")
+            slicerButton.Width = 150
+            slicerButton.Visible = stlExists
+            slicerButton.Enabled = stlExists
+            AddHandler slicerButton.Click, Sub() OpenCurrentStlInSlicer(stlPath, form)
+            actions.Controls.AddRange(New Control() {detailsButton, copyDetails, closeButton, openFolderButton, slicerButton})
             root.Controls.Add(actions, 0, 3)
             form.Controls.Add(root)
             Dim onLayoutChanged As Action = Sub()
@@ -650,7 +650,7 @@ Partial Public Module ThreadEngine
                                    End Sub
             ' Enter opens the folder when one exists; otherwise it closes the dialog, as Escape
             ' does.
-            form.AcceptButton = If(canOpenFolder, CType(actionButton, IButtonControl), closeButton)
+            form.AcceptButton = If(canOpenFolder, openFolderButton, closeButton)
             form.CancelButton = closeButton
             form.ShowDialog(owner)
         End Using

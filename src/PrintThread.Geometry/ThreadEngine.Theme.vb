@@ -199,13 +199,12 @@ Partial Public Module ThreadEngine
             End Try
         End Sub
         Protected Overrides Sub UpdateEditText()
-            Dim value = Me.Value
             ChangingText = True
             Try
                 ' Text is always written with a "." separator, whatever the user's culture. For
                 ' example, 2.5 with two decimal places shows "2.50". ChangingText keeps this write
                 ' from counting as a user edit.
-                Text = value.ToString("F" & DecimalPlaces.ToString(System.Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.GetCultureInfo("en-US"))
+                Text = Value.ToString("F" & DecimalPlaces.ToString(System.Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.GetCultureInfo("en-US"))
             Finally
                 ChangingText = False
             End Try

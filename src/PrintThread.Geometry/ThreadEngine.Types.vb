@@ -70,17 +70,17 @@ Partial Public Module ThreadEngine
                 ' The text column starts at X+56 even without an icon, so unsupported rows stay
                 ' aligned.
                 If spec.Supported Then LaTheme.ThreadIcon(graphics, New Rectangle(bounds.X + 14, bounds.Y + (bounds.Height - 36) \ 2, 30, 36), spec.Internal, dark)
-                Dim direction = If(spec.Supported, If(spec.Internal, "Internal thread", "External thread"), "Unsupported")
-                TextRenderer.DrawText(graphics, direction, table.Font, New Rectangle(bounds.X + 56, bounds.Y + 6, Math.Max(1, bounds.Width - 66), bounds.Height - 12), dark, textFlags Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak)
+                Dim kindText = If(spec.Supported, If(spec.Internal, "Internal thread", "External thread"), "Unsupported")
+                TextRenderer.DrawText(graphics, kindText, table.Font, New Rectangle(bounds.X + 56, bounds.Y + 6, Math.Max(1, bounds.Width - 66), bounds.Height - 12), dark, textFlags Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak)
                 GoTo Painted
             End If
 
             If columnName = "c5" Then
                 ' The decimal point becomes a comma, and an empty value gets no unit. Example:
                 ' "8.5" is shown as "8,5 mm".
-                Dim diameter = Convert.ToString(row.Cells("c5").Value).Replace("."c, ","c)
-                If diameter <> "" Then diameter &= " mm"
-                TextRenderer.DrawText(graphics, diameter, table.Font, New Rectangle(bounds.X + 12, bounds.Y + 6, Math.Max(1, bounds.Width - 20), bounds.Height - 12), dark, textFlags Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak)
+                Dim lengthText = Convert.ToString(row.Cells("c5").Value).Replace("."c, ","c)
+                If lengthText <> "" Then lengthText &= " mm"
+                TextRenderer.DrawText(graphics, lengthText, table.Font, New Rectangle(bounds.X + 12, bounds.Y + 6, Math.Max(1, bounds.Width - 20), bounds.Height - 12), dark, textFlags Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak)
                 GoTo Painted
             End If
 

@@ -19,7 +19,7 @@ Partial Public Module ThreadEngine
         Dim stlTemp As String = ""
         Dim ipt As String = ""
         Dim stl As String = ""
-        Dim housingId As Integer = 0
+        Dim threadCount As Integer = 0
         Dim liveSlicerSession As Boolean = False
 
         Try
@@ -49,12 +49,12 @@ Partial Public Module ThreadEngine
             log.AppendLine("Quelle: " & sourcePart.FullFileName)
             log.AppendLine("Quelle ungespeichert geändert: " & sourcePart.Dirty.ToString())
 
-            ' Stage A: capture the thread data from the source part.
+            ' Capture the thread data from the source part.
             Dim errors As New List(Of String)()
             stage = "Capture thread data from the displayed body"
             Dim specs = CaptureSource(sourcePart, errors, log)
 
-            ' Stage B: create a completely independent print copy from the frozen body.
+            ' Create a completely independent print copy from the frozen body.
             stage = "Open independent print copy"
             Dim inputDef = sourcePart.ComponentDefinition
             Need(inputDef.SurfaceBodies.Count = 1 AndAlso inputDef.SurfaceBodies.Item(1).IsSolid,
@@ -193,7 +193,7 @@ Partial Public Module ThreadEngine
                 log.AppendLine("AUSWAHL " & spec.Name & " | " & If(spec.SelectedForConversion, "Generate", "Nicht erzeugen; Ausgangsgeometrie bleibt erhalten"))
             Next
             Dim jobs = ValidateJobs(outputPart, specs, clearance, coveringOption, shallowOption, completeProfileOption)
-            housingId = jobs.Count
+            threadCount = jobs.Count
             ' Radii are in centimetres. Radius × 20 gives the diameter in mm and length × 10 gives
             ' mm, e.g. MajorRadius 0.25 means Ø 5 mm.
             log.AppendLine("BESTÄTIGT: " & jobs.Count.ToString() & " Gewindestellen; innen + / außen - " & Fmt(clearance) & " mm am Durchmesser.")
@@ -275,7 +275,7 @@ Partial Public Module ThreadEngine
                          "STL: high resolution; coordinates verified in millimetres." & ControlChars.CrLf &
                          If(Not jobs.Exists(Function(j) j.ShallowProfile), "", "Shallow print profiles: " & jobs.FindAll(Function(j) j.ShallowProfile).Count.ToString() & ". Reduced flank height; ISO fit has not been verified." & ControlChars.CrLf) &
                          "Before the final print, test a short mating sample.",
-                         log, owner, ipt, stl, housingId)
+                         log, owner, ipt, stl, threadCount)
         Catch ex As Exception
             log.AppendLine("FEHLER bei " & stage & ControlChars.CrLf & ex.ToString())
             If tr IsNot Nothing Then
@@ -313,7 +313,7 @@ Partial Public Module ThreadEngine
                          folder,
                          "Step: " & stage & ControlChars.CrLf & ex.Message &
                          If(saved, ControlChars.CrLf & "The generated IPT remains open. STL can also be exported using Save As > STL.", ""),
-                         log, owner, ipt, stl, housingId)
+                         log, owner, ipt, stl, threadCount)
         Finally
             ' This restores the UI if it is still disabled. Both normal paths already clear ui, so
             ' this matters only if the catch block itself throws first.
