@@ -514,6 +514,11 @@ Partial Public Module ThreadEngine
                                                             ' specs update right away.
                                                             If grid.IsCurrentCellDirty Then grid.CommitEdit(DataGridViewDataErrorContexts.Commit)
                                                           End Sub
+            AddHandler grid.CellContentClick, Sub(sender, e)
+                                                ' Mono raises no dirty state for a checkbox click, so
+                                                ' the click's edit is ended here to commit it at once.
+                                                If e.ColumnIndex = 0 Then grid.EndEdit()
+                                              End Sub
             AddHandler grid.CellValueChanged, Sub(sender, e)
                                                 ' Only column 0 (Generate) is handled. Rows outside
                                                 ' specs and writes made during a bulk toggle are

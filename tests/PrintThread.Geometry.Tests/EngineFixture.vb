@@ -64,9 +64,10 @@ Public NotInheritable Class EngineFixture
     End Sub
 
     ''' <summary>
-    ''' Runs the action while a timer on this thread clicks, in the window on top, the first enabled
-    ''' button whose text is one of the answers, each answer once; a folder browser first gets the
-    ''' answer that is a folder selected. Returns each answered window's title and control texts.
+    ''' Runs the action while a timer on this thread clicks, in the window on top, the Generate box of
+    ''' a grid row whose feature is one of the answers, else the first enabled button whose text is
+    ''' one, each answer once; a folder browser first gets the answer that is a folder selected.
+    ''' Returns each answered window's title and control texts.
     ''' </summary>
     Private Shared Function Answer(action As Action, answers As String()) As String
         Dim shown As New StringBuilder()
@@ -79,6 +80,12 @@ Public NotInheritable Class EngineFixture
                         For Each tree In Descendants(form).OfType(Of TreeView)()
                             SelectFolder(tree, left.Find(AddressOf Path.IsPathRooted))
                         Next
+                        Dim row = Descendants(form).OfType(Of DataGridView)().SelectMany(Function(g) g.Rows.Cast(Of DataGridViewRow)()).FirstOrDefault(Function(r) left.Contains(CStr(r.Cells(1).Value)))
+                        If row IsNot Nothing Then
+                            left.Remove(CStr(row.Cells(1).Value))
+                            Click(row.DataGridView, row.DataGridView.GetCellDisplayRectangle(0, row.Index, False))
+                            Continue For
+                        End If
                         Dim button = Descendants(form).OfType(Of Button)().FirstOrDefault(Function(b) b.Visible AndAlso b.Enabled AndAlso left.Contains(b.Text))
                         If button Is Nothing Then
                             ' A window that no answer fits is closed after a while: the test then
@@ -101,6 +108,15 @@ Public NotInheritable Class EngineFixture
         End Using
         Return shown.ToString()
     End Function
+
+    ''' <summary>Presses and releases the left mouse button in the middle of the area, as the mouse does.</summary>
+    Private Shared Sub Click(control As Control, area As Drawing.Rectangle)
+        ' WM_LBUTTONDOWN with the button held, then WM_LBUTTONUP.
+        For Each code In {&H201, &H202}
+            Dim press = Message.Create(control.Handle, code, New IntPtr(If(code = &H201, 1, 0)), New IntPtr((area.Y + area.Height \ 2) << 16 Or (area.X + area.Width \ 2)))
+            GetType(Control).GetMethod("WndProc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(control, {press})
+        Next
+    End Sub
 
     ''' <summary>Selects the folder in a folder browser's tree, opening the folders on its way.</summary>
     Private Shared Sub SelectFolder(tree As TreeView, folder As String)

@@ -44,6 +44,17 @@ Public NotInheritable Class ThreadEngineTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub A_thread_unticked_with_one_click_is_left_out_of_the_print_copy()
+        Dim app = EngineFixture.StartInventor(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Plate.ipt"))
+
+        Dim run = kit.CreatePrintCopy(app, True, "Hole2", "Create print copy", "Close")
+
+        Assert.Contains("2 threads selected" & Environment.NewLine, run.Shown)
+        Assert.Contains("2 thread locations created · IPT + STL", run.Shown)
+        Assert.DoesNotContain("DRARETRA_3", File.ReadAllText(Directory.GetFiles(run.Root, "*.ipt", SearchOption.AllDirectories).Single()))
+    End Sub
+
     <Theory>
     <InlineData(Nothing, 30, "Open an IPT first.")>
     <InlineData("{}", 29, "This rule requires Inventor 2026.")>
