@@ -485,7 +485,8 @@ Partial Public Module ThreadEngine
             Dim dialogState As New DialogControls(Nothing) With {.DialogHandlers = New SetupDialogContext With {.Owner = form, .Tips = Tips, .RunState = New ConversionView(Nothing) With {.InventorApp = app, .Threads = specs, .BodyRuns = bodyRuns, .PartDoc = doc, .OutputPath = OutputPath, .ReportBuilder = log, .SourcePath = folder}},
                                                           .Grid = grid, .CreateButton = createButton, .ExtendFullSwitch = extendFullSwitch, .FullProfileSwitch = fullProfileSwitch, .ShallowSwitch = shallowSwitch, .ClearanceInput = clearanceInput, .ClearanceUp = clearanceUp, .ClearanceDown = clearanceDown, .MapButton = mapButton, .PrintButton = printButton, .ImportantNotices = importantNotices, .ConversionOptions = conversionOptions,
                                                           .HintLabel = HintLabel, .StatusLabel = StatusLabel, .DescriptionLabel = DescriptionLabel, .ReportTextBox = ReportTextBox, .OutputFormatLabel = OutputFormatLabel, .OutputFolderBox = OutputFolderBox, .SelectMappedMenuItem = SelectMappedMenuItem,
-                                                          .EmptyStatePanel = EmptyStatePanel, .EmptyStateLabel = EmptyStateLabel, .ConflictRows = ConflictRows, .RefreshAction = RefreshAction, .ApplyAction = ApplyAction}
+                                                          .EmptyStatePanel = EmptyStatePanel, .EmptyStateLabel = EmptyStateLabel, .ConflictRows = ConflictRows, .RefreshAction = RefreshAction, .ApplyAction = ApplyAction,
+                                                          .ConflictIndex = ConflictIndex, .ScrollPanel = ScrollPanel}
             ' Used by most option changes. The check repaints the rows, then hides the details
             ' panel, because the shown details may no longer match the new settings.
             Dim CheckAction As Action = AddressOf dialogState.RefreshDialogState
@@ -585,9 +586,12 @@ Partial Public Module ThreadEngine
                                                                   grid.Rows(blockedRow).Selected = True
                                                                   grid.Focus()
                                                                   ToggleDetailsAction(blockedRow)
-                                                                  Exit For
+                                                                  Return
                                                                 End If
                                                               Next blockedRow
+                                                              ' Otherwise the button steps through the conflicts, or
+                                                              ' opens the check details when there are none.
+                                                              dialogState.CycleConflicts(Nothing, EventArgs.Empty)
                                                             End Sub
             AddHandler grid.CellClick, Sub(sender, e)
                                          ' Only a click on the Details button column opens or

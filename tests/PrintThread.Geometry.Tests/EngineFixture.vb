@@ -67,7 +67,7 @@ Public NotInheritable Class EngineFixture
     ''' Runs the action while a timer on this thread clicks, in the window on top, the Generate box of
     ''' a grid row whose feature is one of the answers, else the first enabled button whose text is
     ''' one, each answer once; a folder browser first gets the answer that is a folder selected.
-    ''' Returns each answered window's title and control texts.
+    ''' Returns each answered window's title and control texts (for a grid, its current row).
     ''' </summary>
     Private Shared Function Answer(action As Action, answers As String()) As String
         Dim shown As New StringBuilder()
@@ -96,7 +96,7 @@ Public NotInheritable Class EngineFixture
                         End If
                         shown.AppendLine(form.Text)
                         For Each c In Descendants(form)
-                            shown.AppendLine(c.Text)
+                            shown.AppendLine(If(TypeOf c Is DataGridView, "Current row " & DirectCast(c, DataGridView).CurrentCellAddress.Y, c.Text))
                         Next
                         left.Remove(button.Text)
                         ' Clicked after this tick: a window that the click opens gets its ticks.

@@ -72,13 +72,15 @@ Public NotInheritable Class ThreadEngineTests
     End Sub
 
     <Theory>
-    <InlineData(Rod & "]}", "No thread detected. Add a thread.", "Select at least one thread or add a manual thread.")>
-    <InlineData(Rod & M8Thread & ", " & M8Thread & "]}", "2 conflicting threads · Please check", "Gewindebereiche überschneiden sich")>
-    Public Sub A_selection_that_cannot_be_generated_is_named_in_the_setup_and_cannot_be_created(part As String, description As String, report As String)
-        Dim run = kit.CreatePrintCopy(EngineFixture.StartInventor(Written(part)), True, "Create print copy", "Cancel", "Close")
+    <InlineData(Rod & "]}", "No thread detected. Add a thread.", "Select at least one thread or add a manual thread.", "Check details", "3D Print Thread – Check details")>
+    <InlineData(Rod & M8Thread & ", " & M8Thread & "]}", "2 conflicting threads · Please check", "Gewindebereiche überschneiden sich", "Show conflict", "Current row 1")>
+    Public Sub A_selection_that_cannot_be_generated_is_named_in_the_setup_and_cannot_be_created(part As String, description As String, report As String, notice As String, noticeShows As String)
+        ' The notice's button is pressed twice: a second conflict is the next row.
+        Dim run = kit.CreatePrintCopy(EngineFixture.StartInventor(Written(part)), True, notice, notice, "Close", "Close", "Cancel")
 
         Assert.Contains(description & Environment.NewLine, run.Shown)
         Assert.Contains(report, run.Shown)
+        Assert.Contains(noticeShows & Environment.NewLine, run.Shown)
         Assert.DoesNotContain("Generation cancelled", run.Shown)
         Assert.Empty(Saved(run.Root))
     End Sub
